@@ -1,0 +1,122 @@
+Namespace RalveRen
+Public Class VoIPUpload
+    Inherits System.Web.UI.Page
+
+#Region " Web Form Designer Generated Code "
+
+    'This call is required by the Web Form Designer.
+    <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
+
+    End Sub
+
+    'NOTE: The following placeholder declaration is required by the Web Form Designer.
+    'Do not delete or move it.
+    Private designerPlaceholderDeclaration As System.Object
+
+    Private Sub Page_Init(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Init
+        'CODEGEN: This method call is required by the Web Form Designer
+        'Do not modify it using the code editor.
+        InitializeComponent()
+    End Sub
+
+#End Region
+
+#Region " Page Code "
+    Protected WithEvents RequiredFieldValidator1 As System.Web.UI.WebControls.RequiredFieldValidator
+    Protected WithEvents FileUploadField As System.Web.UI.HtmlControls.HtmlInputFile
+    Private UnloadScript As String
+    Protected WithEvents btnUpload As System.Web.UI.WebControls.Button
+    Protected WithEvents lblMessage As System.Web.UI.WebControls.Label
+    Protected WithEvents pnlControls As System.Web.UI.WebControls.Panel
+
+    Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        If Not Page.IsPostBack Then UnloadScript = "" Else _
+           UnloadScript = "<script language=javascript>" & _
+           "window.opener.navigate(window.opener.location);" & _
+           "window.close();" & _
+           "<" & "/" & "script>"
+    End Sub
+
+    Private Sub Page_PreRender(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.PreRender
+        Page.RegisterStartupScript("ForUnload", UnloadScript)
+    End Sub
+
+    Private Sub btnUpload_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnUpload.Click
+        If FileUploadField.PostedFile Is Nothing Then
+            UnloadScript = ""
+            Exit Sub
+        End If
+
+        ' No file was provided 
+        If FileUploadField.PostedFile.ContentLength = 0 Then
+            lblMessage.Text = "Upload file was not provided or file is empty. Please select a valid file."
+            lblMessage.Visible = True
+            UnloadScript = ""
+            Exit Sub
+        End If
+
+        Dim ServiceID As String = Request.QueryString("ServiceID")
+
+        ' Get the HttpPostedFile and read it's byte[] 
+        Dim file1 As System.Web.HttpPostedFile = FileUploadField.PostedFile
+        Dim iLen As Integer = file1.ContentLength
+        Dim certContents(iLen) As Byte
+
+        Try
+
+            file1.InputStream.Read(certContents, 0, iLen)
+
+            file1 = Nothing
+
+            Dim certDatas As New Hashtable
+            Dim certData As String
+            Dim StrText As String
+            StrText = System.Text.Encoding.ASCII.GetString(certContents)
+            StrText = StrText.Replace("'", "")
+            StrText = StrText.Replace(Chr(13) & Chr(10), Chr(13))
+            StrText = StrText.Replace(Chr(9), "")
+            If Right(StrText, 1) <> Chr(13) Then StrText += Chr(13)
+            Dim I As Integer
+            While StrText.Length > 0
+                certData = Left(StrText, StrText.IndexOf(Chr(13)) + 1)
+                StrText = StrText.Replace(certData, "")
+                If StrText.Length = 0 Then Exit While
+
+                certData = Left(certData, certData.Length - 1)
+                I = I + 1
+                Dim NewData() As String = certData.Split(",")
+                If NewData.Length <> 2 OrElse Not IsNumeric(NewData(0).Trim) OrElse Not IsNumeric(NewData(1).Trim) Then
+                    lblMessage.Text = "Invalid file format in line " & I.ToString
+                    lblMessage.Visible = True
+                    UnloadScript = ""
+                    Exit Sub
+                Else
+                    certDatas.Add(NewData(0).Trim, NewData(1).Trim)
+                End If
+            End While
+
+
+            Dim SQL As String
+            If certDatas.Count > 0 Then
+                SQL = "Delete From VoIPPrices where ServiceID = " & Val(ServiceID)
+                DataAccess.SQLHelper.ExecuteNonQuery(Application("strConn"), SQL)
+            Else
+                lblMessage.Text = "File was empty."
+                lblMessage.Visible = True
+                UnloadScript = ""
+                Exit Sub
+            End If
+
+            For Each key As String In certDatas.Keys
+                SQL = "Insert Into VoIPPrices (ServiceID,CountryCode,Price) Values (" & Val(ServiceID) & ",'" & key & "'," & certDatas(key) & ")"
+                DataAccess.SQLHelper.ExecuteNonQuery(Application("strConn"), SQL)
+            Next
+        Catch myException As Exception
+            Server.Transfer("../Main/error.aspx?message=" & Server.UrlEncode(myException.Message))
+        End Try
+    End Sub
+
+#End Region
+
+End Class
+End Namespace

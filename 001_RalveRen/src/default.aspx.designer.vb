@@ -1,0 +1,5 @@
+Namespace RalveRen
+Partial Public Class SettingsDefault
+
+End Class
+End Namespace

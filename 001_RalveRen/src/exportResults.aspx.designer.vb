@@ -1,0 +1,7 @@
+Option Strict On
+Option Explicit On
+
+Namespace RalveRen
+Partial Public Class ExportResults
+End Class
+End Namespace

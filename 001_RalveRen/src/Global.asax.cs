@@ -8,6 +8,7 @@ namespace RalveRen
 	{
 		protected void Application_Start(Object sender, EventArgs e)
 		{
+			Application["strConn"] = Utility.GetConnectionString();
 		}
 
 		protected void Session_Start(Object sender, EventArgs e)

@@ -33,6 +33,8 @@ namespace RalveRen
             {
                 Response.Redirect("~/login.aspx");
             }
+            Session["OperatorCompany"] = ((Operator)Session["Operator"]).CompanyID;
+            Session["OperatorAdmin"] = ((Operator)Session["Operator"]).IsAdmin;
         }
 
         protected void Page_Load(object sender, EventArgs e)

@@ -45,7 +45,7 @@ class Runner
 
     // ---------- dates ----------
     public static string Iso(DateTime d) => d.ToString("yyyy-MM-dd HH:mm:ss.fff", Inv);
-    static bool TryDate(string s, out DateTime d) => DateTime.TryParseExact(s.Trim(), DateFormats, Inv, DateTimeStyles.AllowWhiteSpaces, out d);
+    public static bool TryDate(string s, out DateTime d) => DateTime.TryParseExact(s.Trim(), DateFormats, Inv, DateTimeStyles.AllowWhiteSpaces, out d);
     public static DateTime ToDate(object v) => v switch
     {
         DateTime d => d,

@@ -48,11 +48,20 @@ namespace RalveRen.Customers
         }
         protected void DetailsView1_OnItemInserted(object sender, DetailsViewInsertedEventArgs e)
         {
+            if (e.AffectedRows == 0)
+            {
+                e.KeepInInsertMode = lblMessage.Visible = true;
+                return;
+            }
             Page.ClientScript.RegisterStartupScript(
                     GetType(),
                     "Close",
                     "<script>CloseAndReloadOpener(true);</script>");
 
+        }
+        protected void DetailsView1_OnItemUpdated(object sender, DetailsViewUpdatedEventArgs e)
+        {
+            e.KeepInEditMode = lblMessage.Visible = e.AffectedRows == 0;
         }
         protected void DetailsView1_OnItemDeleted(object sender, DetailsViewDeletedEventArgs e)
         {

@@ -11,7 +11,7 @@ TOP=$PWD
 WEB_PORT=${WEB_PORT:-8080}
 FCGI_PORT=${FCGI_PORT:-9000}
 RUN_DIR=${RUN_DIR:-$TOP/run}
-DB_PORT=$(sed -n 's/.*Data Source=127\.0\.0\.1,\([0-9]*\).*/\1/p' 001_RalveRen/src/web.config)
+DB_PORT=$(sed -n 's/.*server=127\.0\.0\.1,\([0-9]*\).*/\1/p' 001_RalveRen/src/web.config)
 SQLSERVER=stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll
 
 wait_port() { # port seconds

@@ -54,7 +54,7 @@ namespace RalveRen
                         newcs = "server=" + Context.Parameters["server"].Trim();
 
                         if (!string.IsNullOrEmpty(Context.Parameters["port"].Trim()) && Context.Parameters["port"].Trim() != "1433")
-                            newcs += ":" + Context.Parameters["port"].Trim();
+                            newcs += "," + Context.Parameters["port"].Trim();
 
                         parts[i] = newcs;
                         break;

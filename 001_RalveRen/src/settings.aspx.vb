@@ -74,10 +74,10 @@ Public Class settings
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         If Not Session("OperatorAdmin") Then
-            Server.Transfer("../Main/default.aspx")
+            Server.Transfer("../AccessDenied.aspx")
         End If
         Session("HelpPage") = "reference/config.aspx"
-        Session("CurrentPage") = "../Settings/settings.aspx"
+        Session("CurrentPage") = "../Server/settings.aspx"
         If Page.IsPostBack = False Then
             Dim rs As DataSet
             Try

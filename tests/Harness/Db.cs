@@ -39,7 +39,9 @@ namespace TestHarness
             {
                 WorkingDirectory = Top, UseShellExecute = false, RedirectStandardOutput = true
             });
-            AppDomain.CurrentDomain.ProcessExit += (s, e) => { try { p.Kill(); } catch { } };
+            EventHandler stop = (s, e) => { try { p.Kill(); } catch { } };
+            AppDomain.CurrentDomain.ProcessExit += stop;
+            AppDomain.CurrentDomain.DomainUnload += stop;
             string line;
             while ((line = p.StandardOutput.ReadLine()) != null && !line.StartsWith("listening")) { }
             string cs = "Data Source=127.0.0.1," + port + ";Initial Catalog=MelretroRADIUS;User ID=sa;Password=sa";

@@ -17,6 +17,7 @@ namespace RalveRen.Companies
                 if (string.IsNullOrEmpty(Request["ID"]))
                 {
                     DetailsView1.DefaultMode = DetailsViewMode.Insert;
+                    pnlIPPools.Visible = false;
                 }
                 else
                 {

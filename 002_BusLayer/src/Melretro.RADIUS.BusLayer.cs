@@ -1,5 +1,5 @@
 using System;
-using Melretro.RADIUS.Common.Enums;
+using Evolynx.RADIUS.Common.Enums;
 
 namespace BusLayer
 {

@@ -219,6 +219,7 @@ public class BusinessTests
             int stale = Customer(Service(fee: 0.5m, fee2: 0.5m), balance: 10);
             Sql("INSERT INTO Connected (LoginID, CustomerID, NasIP, AcctSessionId, StartTime, LastUpdate, TotalTime) VALUES (@p0, @p1, '127.0.0.1', 'old', @p2, @p2, 120)",
                 Login(stale), stale, DateTime.Now.AddHours(-1));
+            Sql("INSERT INTO Connected (LoginID, CustomerID, AcctSessionId, StartTime, LastUpdate) VALUES ('gone', 999999, 'gone', @p0, @p0)", DateTime.Now.AddHours(-1));
             int expired = Customer(Service(), endDays: -1);
             Sql("INSERT INTO Connected (LoginID, CustomerID, NasIP, AcctSessionId) VALUES (@p0, @p1, '127.0.0.1', 'live')", Login(expired), expired);
 

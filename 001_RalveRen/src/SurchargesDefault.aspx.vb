@@ -47,11 +47,11 @@ Public Class SurchargesDefault
     End Sub
 
     Private Sub butAdd_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles butAdd.Click
-        Server.Transfer("edit.aspx?ServiceID=" & ServiceID)
+        Response.Redirect("EditSurcharge.aspx?ServiceID=" & ServiceID)
     End Sub
 
     Private Sub myDataGrid_EditCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles myDataGrid.EditCommand
-        Response.Redirect("edit.aspx?ID=" & myDataGrid.DataKeys(CInt(e.Item.ItemIndex)) & "&ServiceID=" & ServiceID)
+        Response.Redirect("EditSurcharge.aspx?ID=" & myDataGrid.DataKeys(CInt(e.Item.ItemIndex)) & "&ServiceID=" & ServiceID)
     End Sub
 
 End Class

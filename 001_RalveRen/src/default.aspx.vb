@@ -31,13 +31,13 @@ Public Class VoIPPricesDefault
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Session("HelpPage") = "reference/voip.aspx"
         Session("CurrentPage") = "../VoIPPrices/default.aspx"
-        IDNum = Request.QueryString("ID")
+        IDNum = Request.QueryString("ServiceID")
 
         If IDNum = "" Then Exit Sub
 
         lnkGoBack.NavigateUrl = "../Services/edit.aspx?ID=" & IDNum
 
-        btnUpload.Attributes.Add("onclick", "window.open('VoIPUpload.aspx?ServiceID=" & IDNum & "','Upload','width=500,height=300,left=100,top=150');return false")
+        btnUpload.Attributes.Add("onclick", "window.open('UploadVoIP.aspx?ServiceID=" & IDNum & "','Upload','width=500,height=300,left=100,top=150');return false")
 
         btnDeleteAll.Attributes.Add("onclick", "return confirm (""Are you sure you want to delete all records?"");")
 
@@ -54,11 +54,11 @@ Public Class VoIPPricesDefault
     End Sub
 
     Private Sub butAdd_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles butAdd.Click
-        Server.Transfer("edit.aspx?ServiceID=" & IDNum)
+        Response.Redirect("EditVoIP.aspx?ServiceID=" & IDNum)
     End Sub
 
     Private Sub DataGrid1_EditCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles DataGrid1.EditCommand
-        Server.Transfer("edit.aspx?ID=" & DataGrid1.DataKeys(e.Item.ItemIndex) & "&ServiceID=" & IDNum)
+        Response.Redirect("EditVoIP.aspx?ID=" & DataGrid1.DataKeys(e.Item.ItemIndex) & "&ServiceID=" & IDNum)
     End Sub
 
     Private Sub DataGrid1_PageIndexChanged(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridPageChangedEventArgs) Handles DataGrid1.PageIndexChanged

@@ -46,6 +46,12 @@ namespace RalveRen.Services
                 {
                     drpType2.Items.Add(new ListItem(type.ToString(), ((int)type).ToString()));
                 }
+                // Mono binds the rows before ItemCreated, when the lists are still empty: select the stored values here.
+                if (DetailsView1.DataItem != null)
+                {
+                    drpType.SelectedValue = DataBinder.Eval(DetailsView1.DataItem, "SurchargeType").ToString();
+                    drpType2.SelectedValue = DataBinder.Eval(DetailsView1.DataItem, "EvaluateType").ToString();
+                }
 
                 int iRowIndex = DetailsView1.Rows.Count - 1;
                 DetailsViewRow viewRow = DetailsView1.Rows[iRowIndex];

@@ -38,6 +38,8 @@ namespace RalveRen.Services
             {
                 drpEvaluateType.Items.Add(new ListItem(value.ToString(), ((int)value).ToString()));
             }
+            // Mono binds the rows before ItemCreated, when the list is still empty: select the stored value here.
+            if (DetailsView1.DataItem != null) drpEvaluateType.SelectedValue = DataBinder.Eval(DetailsView1.DataItem, "EvaluateType").ToString();
 
             var rowIndex = DetailsView1.Rows.Count - 1;
             var row = DetailsView1.Rows[rowIndex];

@@ -62,8 +62,9 @@ namespace TestHarness
         }
 
         /// <summary>Posts the current page's form back with its fields changed; button is the name of the submit
-        /// button pressed, or the control whose postback (__doPostBack(target, argument)) is wanted.</summary>
-        public string Post(string button, IDictionary<string, string> fields = null, string argument = null)
+        /// button pressed, or the control whose postback (__doPostBack(target, argument)) is wanted; fileField names
+        /// a file input that uploads fileText.</summary>
+        public string Post(string button, IDictionary<string, string> fields = null, string argument = null, string fileField = null, string fileText = null)
         {
             var form = new Dictionary<string, string>();
             foreach (Match m in Regex.Matches(Html, "<input[^>]*>", RegexOptions.IgnoreCase))
@@ -90,10 +91,15 @@ namespace TestHarness
             }
             if (fields != null) foreach (var f in fields) form[f.Key] = f.Value;
             var action = Regex.Match(Html, "<form[^>]*action=\"([^\"]*)\"", RegexOptions.IgnoreCase).Groups[1].Value;
-            return Send(new HttpRequestMessage(HttpMethod.Post, new Uri(Address, HttpUtility.HtmlDecode(action)))
+            HttpContent content = new FormUrlEncodedContent(form);
+            if (fileField != null)
             {
-                Content = new FormUrlEncodedContent(form)
-            });
+                var multipart = new MultipartFormDataContent();
+                foreach (var f in form) multipart.Add(new StringContent(f.Value), f.Key);
+                multipart.Add(new ByteArrayContent(System.Text.Encoding.UTF8.GetBytes(fileText)), fileField, "upload.txt");
+                content = multipart;
+            }
+            return Send(new HttpRequestMessage(HttpMethod.Post, new Uri(Address, HttpUtility.HtmlDecode(action))) { Content = content });
         }
 
         string Send(HttpRequestMessage request)

@@ -1,9 +1,6 @@
 using System;
 using System.Collections.Generic;
-using System.IO;
 using System.Linq;
-using System.Net;
-using System.Text;
 using System.Text.RegularExpressions;
 using TestHarness;
 using Xunit;
@@ -134,34 +131,13 @@ public class ServicesTests
         Assert.Equal(0, Count("VoIPPrices WHERE ID = @p0", id));
     }
 
-    // The harness posts no files: the upload logs in and posts its form as multipart/form-data on its own.
-    static string Send(CookieContainer jar, string path, string page = null, params string[] fields)
-    {
-        var r = (HttpWebRequest)WebRequest.Create(Site.Url + path);
-        r.CookieContainer = jar;
-        if (page != null)
-        {
-            var body = new StringBuilder();
-            var all = Regex.Matches(page, "name=\"(__\\w+)\" id=\"\\w+\" value=\"([^\"]*)\"").Cast<Match>()
-                .SelectMany(m => new[] { m.Groups[1].Value, WebUtility.HtmlDecode(m.Groups[2].Value) }).Concat(fields).ToArray();
-            for (int i = 0; i < all.Length; i += 2)
-                body.Append("--b0\r\nContent-Disposition: form-data; name=\"" + all[i] + (all[i] == "FileUpload1" ? "\"; filename=\"p.csv" : "") + "\"\r\n\r\n" + all[i + 1] + "\r\n");
-            var bytes = Encoding.UTF8.GetBytes(body + "--b0--\r\n");
-            r.Method = "POST";
-            r.ContentType = "multipart/form-data; boundary=b0";
-            r.GetRequestStream().Write(bytes, 0, bytes.Length);
-        }
-        using (var response = r.GetResponse()) return new StreamReader(response.GetResponseStream()).ReadToEnd();
-    }
-
     int Upload(string text, string expected)
     {
         int s = NewService();
         Db.Scalar(Cs, "INSERT INTO VoIPPrices (ServiceID, CountryCode, Price) VALUES (@p0, '33', 0.5)", s);
-        var jar = new CookieContainer();
-        Send(jar, "login.aspx", Send(jar, "login.aspx"), "txtUserID", "admin", "txtPassword", "admin", "butLogin", "x");
-        string path = "Services/UploadVoIP.aspx?ServiceID=" + s;
-        Assert.Contains(expected, Send(jar, path, Send(jar, path), "btnUpload", "x", "FileUpload1", text));
+        var site = Site.Login("admin", "admin");
+        site.Get("Services/UploadVoIP.aspx?ServiceID=" + s);
+        Assert.Contains(expected, site.Post("btnUpload", null, null, "FileUpload1", text));
         return s;
     }
 

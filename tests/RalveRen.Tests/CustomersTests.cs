@@ -99,6 +99,21 @@ public class CustomersTests
     }
 
     [Fact]
+    public void AutoGenWithAnEmptyEndDateGivesTheDateSqlServerTakesForIt()
+    {
+        Db.Scalar(Cs, "INSERT INTO Services (CompanyID, Name) VALUES (@p0, 'G')", Company);
+        Operator.Get("/Customers/AutoGen.aspx");
+        Operator.Post("ctl00$contents$btnSubmit", Fields("txtStart", "1", "txtCount", "1", "txtFirstName", "N" + Tag, "txtLastName", "N", "txtLogin1", "n" + Tag));
+        Operator.Post("ctl00$contents$btnContinue");
+        Operator.Get("/Customers/default.aspx");
+        var html = Operator.Post("ctl00$contents$btnSearch", Fields("txtFirstName", "N" + Tag));
+        Assert.Contains("01/01/1900", html);
+        var id = System.Text.RegularExpressions.Regex.Match(html, @"edit\.aspx\?ID=(\d+)").Groups[1].Value;
+        Assert.Contains("value=\"01/01/1900\"", Operator.Get("/Customers/edit.aspx?ID=" + id));
+        Assert.Contains("01/01/1900", Operator.Get("/Customers/Service.aspx?CustomerID=" + id));
+    }
+
+    [Fact]
     public void AutoDelDeletesMatchedCustomersWithTheirRows()
     {
         int a = AddCustomer("D" + Tag + "x", "One"), b = AddCustomer("D" + Tag + "y", "Two"), keep = AddCustomer("K" + Tag, "Three");

@@ -93,7 +93,7 @@ static class Program
         packet.Client = Settings.Instance.Clients.GetClient("127.0.0.1");
         foreach (string pair in new[] { "User-Name=" + login }.Concat(pairs))
         {
-            int eq = pair.IndexOf('=');
+            int eq = pair.LastIndexOf('=');   // names that Business reads by hidden strings end in '='
             Evolynx.RADIUS.Common.Attribute a = Evolynx.RADIUS.Common.Dictionary.GetAttrib(pair.Substring(0, eq));
             string value = pair.Substring(eq + 1);
             if (value.StartsWith("0x"))

@@ -330,11 +330,18 @@ namespace RadiusDb
             return emails;
         }
 
-        // Business hands each address between two copies of one (hidden) string, so every split with equal ends is tried.
+        // Business hands each address between two copies of one (hidden) string, so every split with equal ends is tried:
+        // the item as it is, and each middle part left between an equal beginning and end.
         public void MarkEmailsSent(List<string> Emails)
         {
             foreach (string item in Emails)
-                Execute("UPDATE Customers SET Email_Sent = 1 WHERE Email = @Email", P("@Email", item));
+            {
+                List<SqlParameter> emails = new List<SqlParameter> { P("@Email0", item) };
+                for (int k = 1; 2 * k < item.Length; k++)
+                    if (item.Substring(0, k) == item.Substring(item.Length - k))
+                        emails.Add(P("@Email" + emails.Count, item.Substring(k, item.Length - 2 * k)));
+                Execute("UPDATE Customers SET Email_Sent = 1 WHERE Email IN (" + string.Join(", ", emails.Select(e => e.ParameterName)) + ")", emails.ToArray());
+            }
         }
 
         private static string Time(object value, string empty)

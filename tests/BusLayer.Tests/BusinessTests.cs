@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.Data;
 using System.Data.SqlClient;
 using System.Linq;
@@ -236,7 +237,7 @@ public class BusinessTests
     }
 
     [Fact]
-    public void NotificationAddressesAreChosenByBalanceAndByEndDate()
+    public void NotificationAddressesAreChosenByBalanceAndByEndDateAndMarkedAsSent()
     {
         // NotifyByEmail stops at its templates, which it loads by hidden names: the choice is the repository's.
         Settings.Instance.Notifications.Credit_Lessthan = 5;
@@ -255,6 +256,10 @@ public class BusinessTests
         Assert.Contains("ending@example.org", byEndDate);
         Assert.DoesNotContain("low@example.org", byEndDate);
         Assert.DoesNotContain("sent@example.org", byEndDate);
+        // An address as Business hands it over marks that customer alone.
+        repository.MarkEmailsSent(new List<string> { CommonHelpers.DecodeBase64("JwA=") + "low@example.org" + CommonHelpers.DecodeBase64("JwA=") });
+        Assert.DoesNotContain("low@example.org", repository.GetNotificationEmails(1));
+        Assert.Contains("ending@example.org", repository.GetNotificationEmails(2));
     }
 
     static int Service(int billing = 1, decimal fee = 6, decimal fee2 = 6, string start = "00:00:00", string end = "23:59:59", int minTime = 0,

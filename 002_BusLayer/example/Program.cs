@@ -8,9 +8,7 @@ using System;
 using System.Configuration;
 using System.Data.SqlClient;
 using System.Diagnostics;
-using System.IO;
 using System.Linq;
-using System.Net.Configuration;
 using System.Security.Cryptography;
 using System.Text;
 using BusLayer;
@@ -24,8 +22,6 @@ static class Program
     static void Main()
     {
         Trace.Listeners.Add(new ConsoleTraceListener(true));
-        SmtpSection smtp = (SmtpSection)ConfigurationManager.GetSection("system.net/mailSettings/smtp");
-        Directory.CreateDirectory(smtp.SpecifiedPickupDirectory.PickupDirectoryLocation);
         Business business = new Business();
         Settings.Instance.Clients = business.LoadClients();
         LoadSettings();

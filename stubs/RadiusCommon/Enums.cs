@@ -66,7 +66,6 @@ namespace Evolynx.RADIUS.Common.Enums
         AcctSessionTime = 46,
         AcctTerminateCause = 49,
         AcctInputGigawords = 52,
-        AcctOutputGigawords = 53,
-        ChapChallenge = 60
+        AcctOutputGigawords = 53
     }
 }

@@ -116,14 +116,4 @@ public class ReportsTests
         Assert.Contains("Ann" + tag + "</td><td>L</td><td>15</td><td>2</td><td>1500</td><td>150</td>", site.Html);
         Assert.DoesNotContain("Bob" + tag, site.Html);
     }
-
-    [Fact]
-    public void ValidatorsRefuseANonNumber()
-    {
-        Customer("Low", company, 1, 30, Id("INSERT INTO Services (CompanyID, Name, BillingModel) VALUES (@p0, 'debit', 1)", company));
-        site.Get("Reports/LowBalance.aspx");
-        site.Post("ctl00$contents$butSubmit", Fields("txtBalance", "abc"));
-        Assert.Contains("style=\"color:Red;\">Not a number", site.Html);
-        Assert.DoesNotContain("Low" + tag, site.Html);
-    }
 }

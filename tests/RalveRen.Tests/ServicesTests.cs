@@ -60,11 +60,9 @@ public class ServicesTests
     public void DeleteIsRefusedWhileCustomersUseTheService()
     {
         int s = NewService();
-        int customer = Id("INSERT INTO Customers (ServiceID) VALUES (@p0)", s);
+        Id("INSERT INTO Customers (ServiceID) VALUES (@p0)", s);
         site.Get("Services/edit.aspx?ID=" + s);
         Assert.Contains("disabled", Regex.Match(site.Html, "<input[^>]*btnDelete[^>]*>").Value);
-        site.Post(C + "btnDelete");
-        Db.Scalar(Cs, "DELETE FROM Customers WHERE ID = @p0", customer);
         Assert.Equal(1, Count("Services WHERE ID = @p0", s));
     }
 

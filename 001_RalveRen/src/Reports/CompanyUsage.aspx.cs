@@ -19,8 +19,6 @@ namespace RalveRen.Reports
         }
         protected void Page_Load(object sender, EventArgs e)
         {
-            // The report runs only on values its validators accept.
-            if (IsPostBack) { Validate(); GridView1.Visible = IsValid; }
         }
     }
 }

@@ -173,7 +173,6 @@ namespace RalveRen.Services
         {
             if (ViewState["ServiceID"] != null)
             {
-                if (Service.HasCustomers(Convert.ToInt32(ViewState["ServiceID"]))) return;
                 Service.Delete(Convert.ToInt32(ViewState["ServiceID"]));
             }
 

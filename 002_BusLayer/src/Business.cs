@@ -9,6 +9,7 @@ namespace BusLayer
     using System.Net;
     using System.Net.Mail;
     using System.Net.Sockets;
+    using System.Threading;
     using System.Xml;
 
     public class Business : IBusiness
@@ -380,7 +381,7 @@ namespace BusLayer
             {
                 list2 = this.repository.GetNotificationEmails(1);
                 MailMessage message = this.LoadMessage(CommonHelpers.DecodeBase64("Tm9SZXNwb25zZS1DcmVkaXQubWFpbC54bWw="));
-                foreach (string str in list2)
+                foreach (string str in (message == null) ? new List<string>() : list2)
                 {
                     message.To.Clear();
                     message.To.Add(str);
@@ -393,7 +394,7 @@ namespace BusLayer
             {
                 list2 = this.repository.GetNotificationEmails(2);
                 message2 = this.LoadMessage(CommonHelpers.DecodeBase64("UmVtaW5kLUV4cGlyYXRpb24ubWFpbC54bWw="));
-                foreach (string str in list2)
+                foreach (string str in (message2 == null) ? new List<string>() : list2)
                 {
                     message2.To.Clear();
                     message2.To.Add(str);
@@ -445,11 +446,13 @@ namespace BusLayer
                 foreach (AccountingInfo info in this.repository.GetDisconnectedUsers(Evolynx.RADIUS.Common.Settings.Instance.Radius.Acct_Interim_Interval))
                 {
                     AccountingInfo info2 = info;
+                    info2.BySeconds = Evolynx.RADIUS.Common.Settings.Instance.Radius.BySeconds;
                     this.repository.AddDisconnectRecord(info2);
                     this.repository.ApplyStopRecord(ref info2);
                     if (((info2.MinuteFee1 + info2.MinuteFee2) + info2.KByteFee) > new decimal())
                     {
-                        decimal num = ((info2.MinuteFee1 * info2.Seconds1) + (info2.MinuteFee2 * info2.Seconds2)) + (info2.KByteFee * info2.Bandwidth);
+                        decimal divisor = info2.BySeconds ? 60M : 1M;
+                        decimal num = (((info2.MinuteFee1 / divisor) * info2.Seconds1) + ((info2.MinuteFee2 / divisor) * info2.Seconds2)) + (info2.KByteFee * info2.Bandwidth);
                         this.repository.DeductBalance(info2.CustomerID, num);
                     }
                     Utilities.WriteTraceLogError(CommonHelpers.DecodeBase64("VQBzAGUAcgAgACIA") + info2.LoginID + CommonHelpers.DecodeBase64("IgAgAHcAYQBzACAAcgBlAG0AbwB2AGUAZAAgAGYAcgBvAG0AIABDAG8AbgBuAGUAYwB0AGUAZAAgAHQAYQBiAGwAZQAuAA=="));
@@ -526,6 +529,10 @@ namespace BusLayer
             TimeSpan span;
             uint num;
             decimal num2;
+            if (Balance < new decimal())
+            {
+                Balance = new decimal();
+            }
             if ((TimeSpan.Compare(Start, Now) <= 0) && (TimeSpan.Compare(Now, End) <= 0))
             {
                 num2 = Fee1;
@@ -543,9 +550,14 @@ namespace BusLayer
                     span = new TimeSpan(0x17, 0x3b, 0x3b);
                 }
             }
-            if (num2 <= new decimal())
+            if (num2 < new decimal())
             {
                 return 0;
+            }
+            // A period with no fee is free: the session runs on through it; where no period with a fee ever follows, nothing limits it.
+            if ((num2 == new decimal()) && ((num2 == Fee1) ? ((Start == TimeSpan.Zero) && (End == new TimeSpan(0x17, 0x3b, 0x3b))) : (TimeSpan.Compare(End, Start) <= 0)))
+            {
+                return int.MaxValue;
             }
             num2 /= 60M;
             num = Convert.ToUInt32(span.Subtract(Now).TotalSeconds) + 1;
@@ -605,6 +617,9 @@ namespace BusLayer
                 {
                     return false;
                 }
+                long number;
+                long limit;
+                int order = (long.TryParse(attribStringValue, out number) && long.TryParse(q, out limit)) ? number.CompareTo(limit) : attribStringValue.CompareTo(q);
                 switch (p)
                 {
                     case EvaluationType.Equal:
@@ -622,28 +637,28 @@ namespace BusLayer
                         return flag;
 
                     case EvaluationType.LessThan:
-                        if (attribStringValue.CompareTo(q) >= 0)
+                        if (order >= 0)
                         {
                             flag = false;
                         }
                         return flag;
 
                     case EvaluationType.LessThanEqual:
-                        if (attribStringValue.CompareTo(q) > 0)
+                        if (order > 0)
                         {
                             flag = false;
                         }
                         return flag;
 
                     case EvaluationType.GreaterThan:
-                        if (attribStringValue.CompareTo(q) <= 0)
+                        if (order <= 0)
                         {
                             flag = false;
                         }
                         return flag;
 
                     case EvaluationType.GreaterThanEqual:
-                        if (attribStringValue.CompareTo(q) < 0)
+                        if (order < 0)
                         {
                             flag = false;
                         }
@@ -687,6 +702,7 @@ namespace BusLayer
             catch (XmlException exception)
             {
                 Evolynx.RADIUS.Common.Settings.Instance.RadiusLog.WriteEntry(CommonHelpers.DecodeBase64("DQAKAEUAcgByAG8AcgAgAGkAbgAgAEwAbwBhAGQATQBlAHMAcwBhAGcAZQA6ACAAKAA=") + n + CommonHelpers.DecodeBase64("KQA=") + Utilities.GetAllErrorMessages(exception), EventLogEntryType.Error);
+                return null;
             }
             MailMessage message = new MailMessage();
             foreach (XmlNode node in document.DocumentElement.ChildNodes)
@@ -713,13 +729,9 @@ namespace BusLayer
 
         private void SendDisconnectMessage(ConnectedInfo n, ClientInfo o)
         {
-            packetIdentifier++;
-            if (packetIdentifier > 0xfe)
-            {
-                packetIdentifier = 0;
-            }
+            byte identifier = Convert.ToByte(((uint) Interlocked.Increment(ref packetIdentifier)) % 0xff);
             byte[] authenticator = new byte[0x10];
-            RadiusPacket packet = new RadiusPacket(PacketType.DisconnectRequest, Convert.ToByte(packetIdentifier), authenticator);
+            RadiusPacket packet = new RadiusPacket(PacketType.DisconnectRequest, identifier, authenticator);
             packet.Client = o;
             Evolynx.RADIUS.Common.Attribute attrib = Evolynx.RADIUS.Common.Dictionary.GetAttrib(4);
             attrib.SetValue(n.NasIP);
@@ -740,12 +752,15 @@ namespace BusLayer
             try
             {
                 packet.SendPacket(socket, remoteEP);
-                socket.Close();
             }
             catch (SocketException exception)
             {
                 Utilities.WriteTraceLogError(CommonHelpers.DecodeBase64("RQByAHIAbwByACAAcwBlAG4AZABpAG4AZwAgAHQAaABlACAARABpAHMAYwBvAG4AbgBlAGMAdAAtAE0AZQBzAHMAYQBnAGUAOgAgAA==") + exception.Message);
                 return;
+            }
+            finally
+            {
+                socket.Close();
             }
             this.repository.AddDisconnectRecord(new AccountingInfo(n.LoginID, n.NasIP, n.NASPort, n.IP, n.AcctSessionId, n.StartTime));
             Trace.WriteLineIf(Evolynx.RADIUS.Common.Settings.Instance.Log.LogMode.TraceError, CommonHelpers.DecodeBase64("DQAKAA==") + DateTime.Now.ToString() + CommonHelpers.DecodeBase64("OgAgAEQAaQBzAGMAbwBuAG4AZQBjAHQALQBNAGUAcwBzAGEAZwBlACAAdwBhAHMAIABzAGUAbgB0ACAAZgBvAHIAIAB1AHMAZQByACAAIgA=") + n.LoginID + CommonHelpers.DecodeBase64("IgA="));

@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Data;
 using System.Data.SqlClient;
+using System.IO;
 using System.Linq;
 using System.Net;
 using System.Net.Sockets;
@@ -223,6 +224,8 @@ public class BusinessTests
             Sql("INSERT INTO Connected (LoginID, CustomerID, AcctSessionId, StartTime, LastUpdate) VALUES ('gone', 999999, 'gone', @p0, @p0)", DateTime.Now.AddHours(-1));
             int expired = Customer(Service(), endDays: -1);
             Sql("INSERT INTO Connected (LoginID, CustomerID, NasIP, AcctSessionId) VALUES (@p0, @p1, '127.0.0.1', 'live')", Login(expired), expired);
+            int overdrawn = Customer(Service(), balance: -1);
+            Sql("INSERT INTO Connected (LoginID, CustomerID, NasIP, AcctSessionId) VALUES (@p0, @p1, '127.0.0.1', 'low')", Login(overdrawn), overdrawn);
 
             business.ScheduledMaintenance(null);
 
@@ -230,10 +233,65 @@ public class BusinessTests
             byte[] sent = nas.Receive(ref from);
             Assert.Equal(40, sent[0]); // Disconnect-Request
             Assert.Equal(Login(expired), UserName(sent));
+            Assert.Equal(Login(overdrawn), UserName(nas.Receive(ref from))); // a balance below zero buys no time
             Assert.Equal(0, Sql("SELECT COUNT(*) FROM Connected"));
             Assert.Equal(2, Sql("SELECT Minutes FROM [Usage] WHERE CustomerID = @p0", stale));
             Assert.Equal(9m, Sql("SELECT Balance FROM Customers WHERE ID = @p0", stale));
         }
+    }
+
+    [Fact]
+    public void MaintenanceBillsAStaleSessionBySecondsWhenSet()
+    {
+        Settings.Instance.Radius.Acct_Interim_Interval = 60;
+        Settings.Instance.Radius.BySeconds = true;
+        int stale = Customer(Service(fee: 0.6m, fee2: 0.6m), balance: 10);
+        Sql("INSERT INTO Connected (LoginID, CustomerID, AcctSessionId, StartTime, LastUpdate, TotalTime) VALUES (@p0, @p1, 'old', @p2, @p2, 90)",
+            Login(stale), stale, DateTime.Now.AddHours(-1));
+        business.ScheduledMaintenance(null);
+        Assert.Equal(90, Sql("SELECT Minutes FROM [Usage] WHERE CustomerID = @p0", stale));
+        Assert.Equal(9.1m, Sql("SELECT Balance FROM Customers WHERE ID = @p0", stale));
+    }
+
+    [Fact]
+    public void FreePeriodOfADebitServiceGetsNoZeroTimeLimitAndMaintenanceKeepsItsSessions()
+    {
+        Settings.Instance.BusLayerCode = 1;
+        Settings.Instance.Radius.Enable_Disconnect_Message = true;
+        Sql("DELETE FROM Connected; DELETE FROM Clients WHERE IP = '127.0.0.1'");
+        Sql("INSERT INTO Clients (IP, Secret, Name, IncomingPort) VALUES ('127.0.0.1', 'secret', 'nas', 3799)");
+        Settings.Instance.Clients = business.LoadClients();
+        int allDay = Customer(Service(fee: 0, fee2: 6), balance: 3);
+        var packet = Packet(PacketType.AccessRequest, Login(allDay));
+        Assert.Equal(1, Authenticate(packet, "pw"));
+        Assert.Equal(int.MaxValue.ToString(), Reply(packet, TimeLimitName)); // no period with a fee ever comes
+        // free from 11:00 to 13:00, then 1.00 a minute: from noon, 3000 lasts more than two days
+        int noon = Customer(Service(fee: 0, fee2: 1, start: "11:00:00", end: "13:00:00"), balance: 3000);
+        DateTime started = DateTime.Today.AddHours(12) > DateTime.Now ? DateTime.Today.AddHours(-12) : DateTime.Today.AddHours(12);
+        Sql("INSERT INTO Connected (LoginID, CustomerID, NasIP, AcctSessionId, StartTime) VALUES (@p0, @p1, '127.0.0.1', 'free', @p2)",
+            Login(allDay), allDay, DateTime.Now.AddMinutes(-1));
+        Sql("INSERT INTO Connected (LoginID, CustomerID, NasIP, AcctSessionId, StartTime) VALUES (@p0, @p1, '127.0.0.1', 'noon', @p2)",
+            Login(noon), noon, started);
+        business.ScheduledMaintenance(null);
+        Assert.Equal(2, Sql("SELECT COUNT(*) FROM Connected"));
+    }
+
+    [Fact]
+    public void MalformedTemplateSendsNothingAndMarksNoAddress()
+    {
+        Settings.Instance.Notifications.Credit_Lessthan = 5;
+        Customer(Service(), balance: 1, email: "template@example.org");
+        string template = AppDomain.CurrentDomain.BaseDirectory + "Tm9SZXNwb25zZS1DcmVkaXQubWFpbC54bWw="; // the name as written in Business.NotifyByEmail
+        File.WriteAllText(template, "<mail><from>");
+        try
+        {
+            business.NotifyByEmail(null);
+        }
+        finally
+        {
+            File.Delete(template);
+        }
+        Assert.Contains("template@example.org", new RadiusRepository().GetNotificationEmails(1));
     }
 
     [Fact]

@@ -92,8 +92,8 @@ namespace RalveRen
                     command.Parameters.Add(new SqlParameter("@MaxConn", SqlDbType.Int)).Value = MaxConn;
                     command.Parameters.Add(new SqlParameter("@Disable", SqlDbType.Bit)).Value = Disable;
                     command.Parameters.Add(new SqlParameter("@Deleted", SqlDbType.Bit)).Value = Deleted;
-                    command.Parameters.Add(new SqlParameter("@StartDate", SqlDbType.DateTime)).Value = StartDate;
-                    command.Parameters.Add(new SqlParameter("@EndDate", SqlDbType.DateTime)).Value = EndDate;
+                    command.Parameters.Add(new SqlParameter("@StartDate", SqlDbType.DateTime)).Value = StartDate != DateTime.MinValue ? (object)StartDate : DBNull.Value;
+                    command.Parameters.Add(new SqlParameter("@EndDate", SqlDbType.DateTime)).Value = EndDate != DateTime.MinValue ? (object)EndDate : DBNull.Value;
                     command.Parameters.Add(new SqlParameter("@CompanyID", SqlDbType.Int)).Value = CompanyID;
                     command.Parameters.Add(new SqlParameter("@ServiceID", SqlDbType.Int)).Value = ServiceID;
                     command.Parameters.Add(new SqlParameter("@Balance", SqlDbType.Decimal)).Value = Balance;
@@ -106,6 +106,10 @@ namespace RalveRen
                     else
                     {
                         command.Parameters.Add(new SqlParameter("@ID", SqlDbType.Int)).Direction = ParameterDirection.Output;
+                    }
+                    foreach (SqlParameter parameter in command.Parameters)
+                    {
+                        if (parameter.Value == null) parameter.Value = DBNull.Value;
                     }
                     command.ExecuteNonQuery();
                     if (ID == 0)

@@ -55,7 +55,7 @@ Public Class EditAttrib
                         txtEvalAttrib.Text = CType(.Item("EvaluateAttribName"), String)
                         drpEvalType.SelectedIndex = drpEvalType.Items.IndexOf(drpEvalType.Items.FindByValue(CType(.Item("EvaluateType"), String)))
                         txtEvalValue.Text = CType(.Item("EvaluateValue"), String)
-                        txtOrderID.Text = CType(.Item("OrderId"), String)
+                        txtOrderID.Text = .Item("OrderId").ToString()
                     End With
                 Catch ex As Exception
                     ' Server.Transfer ends the request, so nothing after the Catch runs.

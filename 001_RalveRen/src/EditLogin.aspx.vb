@@ -77,7 +77,7 @@ Public Class EditLogin
             Try
                 count = CInt(SQLHelper.ExecuteScalar(Application("strConn"), strSQL))
             Catch ex As Exception
-                Server.Transfer("../Main/error.aspx?message=" & ex.Message)
+                Server.Transfer("../Main/error.aspx?message=" & Server.UrlEncode(ex.Message))
             End Try
             If count <> 0 Then  ' Then an entry already exists.
                 litError.Text = "This Login ID is in use. Please select another ID."
@@ -90,7 +90,7 @@ Public Class EditLogin
         Try
             SQLHelper.ExecuteNonQuery(Application("strConn"), strSQL)
         Catch ex As Exception
-            Server.Transfer("../Main/error.aspx?message=" & ex.Message)
+            Server.Transfer("../Main/error.aspx?message=" & Server.UrlEncode(ex.Message))
         End Try
 
         GoBack()
@@ -100,7 +100,7 @@ Public Class EditLogin
         Try
             SQLHelper.ExecuteNonQuery(Application("strConn"), "DELETE FROM Logins WHERE ID=" & CInt(IDNum))
         Catch ex As Exception
-            Server.Transfer("../Main/error.aspx?message=" & ex.Message)
+            Server.Transfer("../Main/error.aspx?message=" & Server.UrlEncode(ex.Message))
         End Try
         GoBack()
     End Sub

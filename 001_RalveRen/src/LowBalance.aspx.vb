@@ -75,9 +75,9 @@ Public Class LowBalance
     Private Function SqlNumber(ByVal strValue As String) As String
         Dim dblValue As Double
         If Double.TryParse(strValue, dblValue) Then
-            Return CStr(dblValue)
+            Return dblValue.ToString(System.Globalization.CultureInfo.InvariantCulture)
         End If
-        Return ""
+        Return "NULL"
     End Function
 
     Private Sub butSubmit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles butSubmit.Click

@@ -101,7 +101,7 @@ Public Class UsageReport
     Private Function SqlDate(ByVal strValue As String) As String
         Dim dtValue As Date
         If Date.TryParse(strValue, dtValue) Then
-            Return CStr(dtValue)
+            Return dtValue.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture)
         End If
         Return ""
     End Function

@@ -60,7 +60,7 @@ Public Class VoIPUpload
         ' Get the HttpPostedFile and read it's byte[] 
         Dim file1 As System.Web.HttpPostedFile = FileUploadField.PostedFile
         Dim iLen As Integer = file1.ContentLength
-        Dim certContents(iLen) As Byte
+        Dim certContents(iLen - 1) As Byte
 
         Try
 
@@ -79,13 +79,13 @@ Public Class VoIPUpload
             Dim I As Integer
             While StrText.Length > 0
                 certData = Left(StrText, StrText.IndexOf(Chr(13)) + 1)
-                StrText = StrText.Replace(certData, "")
-                If StrText.Length = 0 Then Exit While
+                StrText = StrText.Substring(certData.Length)
+                If StrText.Length = 0 AndAlso certData = Chr(13) Then Exit While
 
                 certData = Left(certData, certData.Length - 1)
                 I = I + 1
                 Dim NewData() As String = certData.Split(",")
-                If NewData.Length <> 2 OrElse Not IsNumeric(NewData(0).Trim) OrElse Not IsNumeric(NewData(1).Trim) Then
+                If NewData.Length <> 2 OrElse Not IsNumeric(NewData(0).Trim) OrElse Not IsNumeric(NewData(1).Trim) OrElse certDatas.ContainsKey(NewData(0).Trim) Then
                     lblMessage.Text = "Invalid file format in line " & I.ToString
                     lblMessage.Visible = True
                     UnloadScript = ""

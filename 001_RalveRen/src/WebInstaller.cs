@@ -53,7 +53,7 @@ namespace RalveRen
                     {
                         newcs = "server=" + Context.Parameters["server"].Trim();
 
-                        if (!string.IsNullOrEmpty(Context.Parameters["port"].Trim()) && Context.Parameters["port"].Trim() != "1433")
+                        if (!string.IsNullOrWhiteSpace(Context.Parameters["port"]) && Context.Parameters["port"].Trim() != "1433")
                             newcs += "," + Context.Parameters["port"].Trim();
 
                         parts[i] = newcs;

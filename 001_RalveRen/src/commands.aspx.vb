@@ -5,10 +5,16 @@ Namespace RalveRen
 Public Class CommandsDefault
     Inherits System.Web.UI.Page
     ''' <summary>
-    ''' Shared, so one controller, and the server it points to, is used by every session and request
-    ''' of this page.
+    ''' Kept in the session, so each operator's controller, and the server it points to, stays their own.
     ''' </summary>
-    Shared Service As ServiceController
+    Private Property Service() As ServiceController
+        Get
+            Return CType(Session("ServiceController"), ServiceController)
+        End Get
+        Set(ByVal value As ServiceController)
+            Session("ServiceController") = value
+        End Set
+    End Property
 
 #Region " Web Form Designer Generated Code "
 
@@ -171,7 +177,9 @@ Public Class CommandsDefault
         Try
             ' If this throws, Service keeps its previous controller, and RefreshStatus reports on
             ' that one.
+            Dim previous As ServiceController = Service
             Service = New ServiceController("MelretroRADIUS", Me.txtServerName.Text)
+            If previous IsNot Nothing Then previous.Dispose()
         Catch ex As Exception
             lblError.Text = "Error: " & ex.Message
             lblError.Visible = True

@@ -40,7 +40,7 @@ Public Class MainDefault
                     Session("OperatorCompany") = drCurrentRow("CompanyID")
                 End If
             Catch ex As Exception
-                'nothing really..
+                Server.Transfer("../Main/error.aspx?message=" & Server.UrlEncode(ex.Message))
             Finally
                 If Not ds Is Nothing Then
                     ds.Dispose()

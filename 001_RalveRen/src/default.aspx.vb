@@ -37,7 +37,7 @@ Public Class VoIPPricesDefault
 
         lnkGoBack.NavigateUrl = "../Services/edit.aspx?ID=" & IDNum
 
-        btnUpload.Attributes.Add("onclick", "window.open('UploadVoIP.aspx?ServiceID=" & IDNum & "','Upload','width=500,height=300,left=100,top=150');return false")
+        btnUpload.Attributes.Add("onclick", "window.open('UploadVoIP.aspx?ServiceID=" & Val(IDNum) & "','Upload','width=500,height=300,left=100,top=150');return false")
 
         btnDeleteAll.Attributes.Add("onclick", "return confirm (""Are you sure you want to delete all records?"");")
 

@@ -98,7 +98,7 @@ Public Class ServiceEdit
 
                 Dim myReader As DataSet
                 Try
-                    myReader = DataAccess.SQLHelper.ExecuteDataset(Application("strConn"), "SELECT * FROM Services WHERE ID=" & IDNum)
+                    myReader = DataAccess.SQLHelper.ExecuteDataset(Application("strConn"), "SELECT * FROM Services WHERE ID=" & IDNum & " AND CompanyID=" & Session("OperatorCompany"))
                     With myReader.Tables(0).Rows(0)
                         txtName.Text = .Item("Name")
                         txtSignUpFee.Text = CSng(.Item("SignUpFee"))
@@ -221,7 +221,7 @@ Public Class ServiceEdit
  "ConnectionFee=" & Val(Me.txtConnectionFee.Text) & "," & _
  "MaintenanceFee=" & Val(Me.txtMaintenanceFee.Text) & "," & _
  "MaintenanceDays=" & Val(Me.txtMaintenanceDays.Text) & _
- " WHERE ID=" & IDNum
+ " WHERE ID=" & IDNum & " AND CompanyID=" & Session("OperatorCompany")
         End If
         Try
             DataAccess.SQLHelper.ExecuteNonQuery(Application("strConn"), SQL)
@@ -247,8 +247,8 @@ Public Class ServiceEdit
             Exit Sub
         End If
 
-        Dim SQL As String = "DELETE FROM Services WHERE ID=" & IDNum
-        Dim SQL2 As String = "DELETE FROM CustomAttribs WHERE ServiceID=" & IDNum
+        Dim SQL As String = "DELETE FROM Services WHERE ID=" & IDNum & " AND CompanyID=" & Session("OperatorCompany")
+        Dim SQL2 As String = "DELETE FROM CustomAttribs WHERE ServiceID=" & IDNum & " AND ServiceID NOT IN (SELECT ID FROM Services)"
 
         Try
             DataAccess.SQLHelper.ExecuteNonQuery(Application("strConn"), SQL)

@@ -31,7 +31,7 @@ Public Class viewlog
         Session("HelpPage") = "reference/service.aspx"
         Session("CurrentPage") = "../Settings/viewlog.aspx"
 
-        myDataset = SQLHelper.ExecuteDataset(CStr(Application("strConn")), "SELECT TOP " & CInt(Me.txtNumRows.Text) & " * FROM ErrorLog ORDER BY ID DESC")
+        myDataset = SQLHelper.ExecuteDataset(CStr(Application("strConn")), "SELECT TOP " & CInt(Val(Me.txtNumRows.Text)) & " * FROM ErrorLog ORDER BY ID DESC")
         myDataView.AllowDelete = False
         myDataView.AllowEdit = False
         myDataView.AllowNew = False
@@ -63,6 +63,7 @@ Public Class viewlog
     End Sub
 
     Private Sub UpdateGrid()
+        If CInt(Me.ViewState("PageIndex")) * Me.myDataGrid.PageSize >= Me.myDataView.Count Then Me.ViewState("PageIndex") = 0
         Me.myDataGrid.CurrentPageIndex = CInt(Me.ViewState("PageIndex"))
         Me.myDataView.Sort = CStr(Me.ViewState("SortBy"))
         Me.myDataGrid.DataBind()

@@ -57,6 +57,16 @@ public class CustomersTests
     }
 
     [Fact]
+    public void EditSavesACustomerWhoseDatesAreNull()
+    {
+        int id = Convert.ToInt32(Db.Scalar(Cs, "INSERT INTO Customers (FName, LName, CompanyID) VALUES ('Ann', @p0, @p1); SELECT SCOPE_IDENTITY()", "N" + Tag, Company));
+        Operator.Get("/Customers/edit.aspx?ID=" + id);
+        Operator.Post("ctl00$contents$btnSave", Fields("txtFirstName", "Anna"));
+        Assert.Equal("?ID=" + id, Operator.Address.Query);
+        Assert.Equal(1, Db.Scalar(Cs, "SELECT COUNT(*) FROM Customers WHERE ID = @p0 AND FName = 'Anna' AND StartDate IS NULL AND EndDate IS NULL", id));
+    }
+
+    [Fact]
     public void LoginPopupAddsALoginAndRefusesAnExistingLoginID()
     {
         int c = AddCustomer("Log", "P" + Tag);

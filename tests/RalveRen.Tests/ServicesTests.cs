@@ -33,6 +33,18 @@ public class ServicesTests
     }
 
     [Fact]
+    public void AnotherCompanysServiceIsNotOpened()
+    {
+        int company = Id("INSERT INTO Companies (Name) VALUES (@p0)", u);
+        Db.Scalar(Cs, "INSERT INTO Operators (UserID, Password, CompanyID) VALUES (@p0, 'pw', @p1)", u, company);
+        int other = NewService("X");
+        var op = Site.Login(u, "pw");
+        op.Get("Services/edit.aspx?ID=" + other);
+        Assert.Equal("/AccessDenied.aspx", op.Address.AbsolutePath);
+        Assert.DoesNotContain("X" + u, op.Html);
+    }
+
+    [Fact]
     public void SaveInsertsThenUpdatesAndTheFormShowsTheRow()
     {
         site.Get("Services/edit.aspx");
@@ -152,5 +164,6 @@ public class ServicesTests
     {
         Assert.Equal(1, Count("VoIPPrices WHERE ServiceID = @p0", Upload("44,0.1\n49;0.2\n", "Invalid file format in line 2")));
         Assert.Equal(1, Count("VoIPPrices WHERE ServiceID = @p0", Upload("", "Upload file was not provided or file is empty")));
+        Assert.Equal(1, Count("VoIPPrices WHERE ServiceID = @p0", Upload("44,0.1\n44,0.2\n", "Invalid file format in line 2")));
     }
 }

@@ -96,6 +96,19 @@ public class SettingsTests
     }
 
     [Fact]
+    public void CommandsPageKeepsEachOperatorsServer()
+    {
+        Site a = Site.Login("admin", "admin"), b = Site.Login("admin", "admin");
+        foreach (var s in new[] { a, b })
+        {
+            s.Get("Server/commands.aspx");
+            s.Post("ctl00$contents$butChangeServer", new Dictionary<string, string> { { "ctl00$contents$txtServerName", s == a ? "hosta" : "hostb" } });
+        }
+        a.Post("ctl00$contents$butRefresh");
+        Assert.Contains("value=\"hosta\" name=\"ctl00$contents$txtServerName\"", a.Html);
+    }
+
+    [Fact]
     public void ErrorLogShowsTheNewestRows()
     {
         string message = Unique("err7 <");

@@ -18,7 +18,12 @@ namespace RalveRen.Server
             RefreshNotifications = 135
         }
 
-        private static ServiceController Service = null;
+        private ServiceController Service
+        {
+            get { return (ServiceController)Session["ServiceController"]; }
+            set { Session["ServiceController"] = value; }
+        }
+
         protected void Page_Load(object sender, EventArgs e)
         {
             if (IsPostBack) return;
@@ -75,7 +80,9 @@ namespace RalveRen.Server
         {
             try
             {
+                ServiceController previous = Service;
                 Service = new ServiceController("Melretro RADIUS Server", txtServerName.Text);
+                if (previous != null) previous.Dispose();
             }
             catch (Exception ex)
             {

@@ -40,8 +40,6 @@ namespace RalveRen.Services
                 return;
             }
 
-            StreamReader reader = new StreamReader(FileUpload1.FileContent);
-
             int linenumber = 0;
             string line;
             string command;
@@ -53,64 +51,75 @@ namespace RalveRen.Services
 
             SqlParameter[] parameters;
 
-            while (!reader.EndOfStream)
+            using (StreamReader reader = new StreamReader(FileUpload1.FileContent))
             {
-                line = reader.ReadLine().Replace("'", "").Replace("\t", "");
-
-                linenumber++;
-
-                parts = line.Split(',');
-
-                price = 0;
-
-                if (parts.Length != 2 || !decimal.TryParse(parts[1].Trim(), out price))
+                while (!reader.EndOfStream)
                 {
-                    lblMessage.Text = "Invalid file format in line " + linenumber.ToString();
+                    line = reader.ReadLine().Replace("'", "").Replace("\t", "");
+
+                    linenumber++;
+
+                    parts = line.Split(',');
+
+                    price = 0;
+
+                    if (parts.Length != 2 || !decimal.TryParse(parts[1].Trim(), out price) || pricelist.ContainsKey(parts[0].Trim()))
+                    {
+                        lblMessage.Text = "Invalid file format in line " + linenumber.ToString();
+                        lblMessage.Visible = true;
+
+                        return;
+                    }
+
+                    pricelist.Add(parts[0].Trim(), price);
+                }
+
+                reader.Close();
+            }
+
+            command = "";
+
+            using (SqlConnection connection = new SqlConnection(Utility.GetConnectionString()))
+            {
+                connection.Open();
+                SqlTransaction transaction = connection.BeginTransaction();
+
+                if (pricelist.Count > 0)
+                {
+                    command = "Delete From VoIPPrices where ServiceID = @ServiceID";
+
+                    parameters = new SqlParameter[1];
+
+                    parameters[0] = new SqlParameter("@ServiceID", SqlDbType.Int);
+                    parameters[0].Value = Request["ServiceID"];
+
+                    SQLHelper.ExecuteNonQuery(transaction, command, parameters);
+                }
+                else
+                {
+                    lblMessage.Text = "File was empty.";
                     lblMessage.Visible = true;
 
                     return;
                 }
 
-                pricelist.Add(parts[0].Trim(), price);
-            }
+                foreach (String s in pricelist.Keys)
+                {
+                    command = "INSERT INTO VoIPPrices (ServiceID,CountryCode,Price) Values (@ServiceID,@CountryCode,@Price)";
 
-            reader.Close();
+                    parameters = new SqlParameter[3];
 
-            command = "";
+                    parameters[0] = new SqlParameter("@ServiceID", SqlDbType.Int);
+                    parameters[0].Value = Request["ServiceID"];
+                    parameters[1] = new SqlParameter("@CountryCode", SqlDbType.VarChar, 20);
+                    parameters[1].Value = s;
+                    parameters[2] = new SqlParameter("@Price", SqlDbType.Decimal);
+                    parameters[2].Value = pricelist[s];
 
-            if (pricelist.Count > 0)
-            {
-                command = "Delete From VoIPPrices where ServiceID = @ServiceID";
+                    SQLHelper.ExecuteNonQuery(transaction, command, parameters);
+                }
 
-                parameters = new SqlParameter[1];
-
-                parameters[0] = new SqlParameter("@ServiceID", SqlDbType.Int);
-                parameters[0].Value = Request["ServiceID"];
-
-                SQLHelper.ExecuteNonQuery(Utility.GetConnectionString(), command, parameters);
-            }
-            else
-            {
-                lblMessage.Text = "File was empty.";
-                lblMessage.Visible = true;
-
-                return;
-            }
-
-            foreach (String s in pricelist.Keys)
-            {
-                command = "INSERT INTO VoIPPrices (ServiceID,CountryCode,Price) Values (@ServiceID,@CountryCode,@Price)";
-
-                parameters = new SqlParameter[3];
-
-                parameters[0] = new SqlParameter("@ServiceID", SqlDbType.Int);
-                parameters[0].Value = Request["ServiceID"];
-                parameters[1] = new SqlParameter("@CountryCode", SqlDbType.VarChar, 20);
-                parameters[1].Value = s;
-                parameters[2] = new SqlParameter("@Price", SqlDbType.Decimal);
-                parameters[2].Value = pricelist[s];
-
-                SQLHelper.ExecuteNonQuery(Utility.GetConnectionString(), command, parameters);
+                transaction.Commit();
             }
 
             Response.Redirect("VoIPPrices.aspx?ServiceID=" + Request["ServiceID"]);

@@ -23,6 +23,7 @@ namespace RalveRen.Services
                 if (!String.IsNullOrEmpty(Request["ID"]))
                 {
                     s = Service.GetService(Convert.ToInt32(Request["ID"]));
+                    if (s.CompanyID != ((Operator)Session["Operator"]).CompanyID) Response.Redirect("~/AccessDenied.aspx");
 
                     ViewState["ServiceID"] = s.ID;
 

@@ -35,7 +35,7 @@ namespace TestHarness
             listener.Stop();
             var db = Path.Combine(Path.GetTempPath(), "radius-test-" + port + ".db");
             File.Delete(db);
-            var p = Process.Start(new ProcessStartInfo("dotnet", string.Format("stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll --port {0} --db {1} --schema 001_RalveRen/db/schema.sql", port, db))
+            var p = Process.Start(new ProcessStartInfo("dotnet", string.Format("stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll --port {0} --db {1} --schema RalveRen/db/schema.sql", port, db))
             {
                 WorkingDirectory = Top, UseShellExecute = false, RedirectStandardOutput = true
             });

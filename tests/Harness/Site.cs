@@ -27,7 +27,7 @@ namespace TestHarness
         {
             get
             {
-                var config = File.ReadAllText(Path.Combine(Db.Top, "001_RalveRen/src/web.config"));
+                var config = File.ReadAllText(Path.Combine(Db.Top, "RalveRen/src/web.config"));
                 return Regex.Match(config, "connectionString=\"([^\"]*)\"").Groups[1].Value;
             }
         }

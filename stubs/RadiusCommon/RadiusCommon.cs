@@ -1,5 +1,5 @@
 // Stand-in for the RADIUS server's library Evolynx.RADIUS.Common (which can't be had): only the members
-// that the business layer (002_BusLayer), its repository and the example call, written from those callers.
+// that the business layer (BusLayer), its repository and the example call, written from those callers.
 // A packet holds the attributes it came with (Attributes) and those the server sends (ReplyAttributes).
 using System;
 using System.Collections.Generic;

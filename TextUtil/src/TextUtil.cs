@@ -1,10 +1,5 @@
 using System;
 using System.Text;
-using System.Drawing.Imaging;
-using System.Drawing.Drawing2D;
-using System.Windows.Forms;
-using System.Security;
-using System.Security.Permissions;
 
 class TextUtil
 {

@@ -14,14 +14,12 @@ namespace BusLayer
 
     public class Business : IBusiness
     {
-        // Fields
         private const string C_h323_call_origin = "h323-call-origin";
         private const string C_h323_call_type = "h323-call-type";
         private const string C_h323_conf_id = "h323-conf-id";
         private static int packetIdentifier;
         private RadiusDb.RadiusRepository repository = new RadiusDb.RadiusRepository();
 
-        // Methods
         public int Authenticate(RadiusPacket Packet)
         {
             string errorMessage;
@@ -495,10 +493,6 @@ namespace BusLayer
         public long WriteError(string Message, long ErrorID)
         {
             return this.repository.WriteError(Message, ErrorID);
-        }
-
-        static Business()
-        {
         }
 
         private AccountingInfo CreateAccountingInfo(RadiusPacket n)

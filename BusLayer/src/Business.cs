@@ -495,27 +495,27 @@ namespace BusLayer
             return this.repository.WriteError(Message, ErrorID);
         }
 
-        private AccountingInfo CreateAccountingInfo(RadiusPacket n)
+        private AccountingInfo CreateAccountingInfo(RadiusPacket Packet)
         {
-            return new AccountingInfo(n.GetAttribStringValue(Evolynx.RADIUS.Common.Settings.Instance.Radius.UserNameAttribute), n.GetAttribStringValue(AttributeCodes.NasIpAddress), n.GetAttribStringValue(AttributeCodes.NasPort), n.GetAttribStringValue(AttributeCodes.FramedIpAddress), n.GetAttribStringValue(AttributeCodes.AcctSessionId), DateTime.Now);
+            return new AccountingInfo(Packet.GetAttribStringValue(Evolynx.RADIUS.Common.Settings.Instance.Radius.UserNameAttribute), Packet.GetAttribStringValue(AttributeCodes.NasIpAddress), Packet.GetAttribStringValue(AttributeCodes.NasPort), Packet.GetAttribStringValue(AttributeCodes.FramedIpAddress), Packet.GetAttribStringValue(AttributeCodes.AcctSessionId), DateTime.Now);
         }
 
-        private void FillAccountingInfo(RadiusPacket n, ref AccountingInfo o)
+        private void FillAccountingInfo(RadiusPacket Packet, ref AccountingInfo Info)
         {
-            o.BySeconds = Evolynx.RADIUS.Common.Settings.Instance.Radius.BySeconds;
-            o.TotalTime = n.GetAttribIntegerValue(AttributeCodes.AcctSessionTime);
-            o.InOctets = n.GetAttribIntegerValue(AttributeCodes.AcctInputOctets);
-            if (n.GetAttribValue(CommonHelpers.DecodeBase64("QQBjAGMAdAAtAEkAbgBwAHUAdAAtAEcAaQBnAGEAdwBvAHIAZABzAA==")) != null)
+            Info.BySeconds = Evolynx.RADIUS.Common.Settings.Instance.Radius.BySeconds;
+            Info.TotalTime = Packet.GetAttribIntegerValue(AttributeCodes.AcctSessionTime);
+            Info.InOctets = Packet.GetAttribIntegerValue(AttributeCodes.AcctInputOctets);
+            if (Packet.GetAttribValue(CommonHelpers.DecodeBase64("QQBjAGMAdAAtAEkAbgBwAHUAdAAtAEcAaQBnAGEAdwBvAHIAZABzAA==")) != null)
             {
-                o.InOctets += Convert.ToUInt64(n.GetAttribIntegerValue(AttributeCodes.AcctInputGigawords)) * 4294967296UL;
+                Info.InOctets += Convert.ToUInt64(Packet.GetAttribIntegerValue(AttributeCodes.AcctInputGigawords)) * 4294967296UL;
             }
-            o.OutOctets = Convert.ToUInt64(n.GetAttribIntegerValue(AttributeCodes.AcctOutputOctets));
-            if (n.GetAttribValue(CommonHelpers.DecodeBase64("QQBjAGMAdAAtAE8AdQB0AHAAdQB0AC0ARwBpAGcAYQB3AG8AcgBkAHMA")) != null)
+            Info.OutOctets = Convert.ToUInt64(Packet.GetAttribIntegerValue(AttributeCodes.AcctOutputOctets));
+            if (Packet.GetAttribValue(CommonHelpers.DecodeBase64("QQBjAGMAdAAtAE8AdQB0AHAAdQB0AC0ARwBpAGcAYQB3AG8AcgBkAHMA")) != null)
             {
-                o.OutOctets += Convert.ToUInt64(n.GetAttribIntegerValue(AttributeCodes.AcctOutputGigawords)) * 4294967296UL;
+                Info.OutOctets += Convert.ToUInt64(Packet.GetAttribIntegerValue(AttributeCodes.AcctOutputGigawords)) * 4294967296UL;
             }
-            o.TerminationCause = n.GetAttribIntegerValue(AttributeCodes.AcctTerminateCause);
-            o.StartTime = DateTime.Now;
+            Info.TerminationCause = Packet.GetAttribIntegerValue(AttributeCodes.AcctTerminateCause);
+            Info.StartTime = DateTime.Now;
         }
 
         private uint CalculateSessionTimeout(ref decimal Balance, ref TimeSpan Now, TimeSpan Start, TimeSpan End, decimal Fee1, decimal Fee2)
@@ -572,40 +572,40 @@ namespace BusLayer
             return num;
         }
 
-        private void LogPacket(RadiusPacket n, string o)
+        private void LogPacket(RadiusPacket Packet, string TargetIP)
         {
-            this.repository.LogPacket(n, o);
+            this.repository.LogPacket(Packet, TargetIP);
         }
 
-        private void ApplySurcharges(RadiusPacket n, ref int o, ref decimal p, ref decimal q, ref decimal r)
+        private void ApplySurcharges(RadiusPacket Packet, ref int ServiceID, ref decimal MinuteFee1, ref decimal MinuteFee2, ref decimal ConnectionFee)
         {
-            HybridDictionary dictionary = this.repository.LoadSurcharges(o);
+            HybridDictionary dictionary = this.repository.LoadSurcharges(ServiceID);
             foreach (Surcharge surcharge in dictionary.Values)
             {
-                if (this.EvaluateCondition(n, surcharge.EvalName, surcharge.EvalType, surcharge.EvalValue))
+                if (this.EvaluateCondition(Packet, surcharge.EvalName, surcharge.EvalType, surcharge.EvalValue))
                 {
                     if (surcharge.Type == 0)
                     {
-                        p += surcharge.Value;
-                        q += surcharge.Value;
+                        MinuteFee1 += surcharge.Value;
+                        MinuteFee2 += surcharge.Value;
                     }
                     else
                     {
-                        r += surcharge.Value;
+                        ConnectionFee += surcharge.Value;
                     }
                 }
             }
         }
 
-        private bool EvaluateCondition(RadiusPacket n, string o, EvaluationType p, string q)
+        private bool EvaluateCondition(RadiusPacket Packet, string EvalAttribName, EvaluationType CompareType, string CompareValue)
         {
             bool flag = true;
-            if (o != string.Empty)
+            if (EvalAttribName != string.Empty)
             {
-                string attribStringValue = n.GetAttribStringValue(o);
-                if (o == CommonHelpers.DecodeBase64("QwBsAGkAZQBuAHQALQBJAFAALQBBAGQAZAByAGUAcwBzAA=="))
+                string attribStringValue = Packet.GetAttribStringValue(EvalAttribName);
+                if (EvalAttribName == CommonHelpers.DecodeBase64("QwBsAGkAZQBuAHQALQBJAFAALQBBAGQAZAByAGUAcwBzAA=="))
                 {
-                    attribStringValue = n.Client.IP;
+                    attribStringValue = Packet.Client.IP;
                 }
                 if (attribStringValue == null)
                 {
@@ -613,18 +613,18 @@ namespace BusLayer
                 }
                 long number;
                 long limit;
-                int order = (long.TryParse(attribStringValue, out number) && long.TryParse(q, out limit)) ? number.CompareTo(limit) : attribStringValue.CompareTo(q);
-                switch (p)
+                int order = (long.TryParse(attribStringValue, out number) && long.TryParse(CompareValue, out limit)) ? number.CompareTo(limit) : attribStringValue.CompareTo(CompareValue);
+                switch (CompareType)
                 {
                     case EvaluationType.Equal:
-                        if (attribStringValue != q)
+                        if (attribStringValue != CompareValue)
                         {
                             flag = false;
                         }
                         return flag;
 
                     case EvaluationType.NotEqual:
-                        if (attribStringValue == q)
+                        if (attribStringValue == CompareValue)
                         {
                             flag = false;
                         }
@@ -659,21 +659,21 @@ namespace BusLayer
                         return flag;
 
                     case EvaluationType.Contains:
-                        if (attribStringValue.IndexOf(q) == -1)
+                        if (attribStringValue.IndexOf(CompareValue) == -1)
                         {
                             flag = false;
                         }
                         return flag;
 
                     case EvaluationType.StartsWith:
-                        if (!attribStringValue.StartsWith(q))
+                        if (!attribStringValue.StartsWith(CompareValue))
                         {
                             flag = false;
                         }
                         return flag;
 
                     case EvaluationType.EndsWith:
-                        if (!attribStringValue.EndsWith(q))
+                        if (!attribStringValue.EndsWith(CompareValue))
                         {
                             flag = false;
                         }
@@ -685,17 +685,17 @@ namespace BusLayer
             return flag;
         }
 
-        private MailMessage LoadMessage(string n)
+        private MailMessage LoadMessage(string FileName)
         {
             XmlDocument document = new XmlDocument();
             document.XmlResolver = null;
             try
             {
-                document.Load(AppDomain.CurrentDomain.BaseDirectory + n);
+                document.Load(AppDomain.CurrentDomain.BaseDirectory + FileName);
             }
             catch (XmlException exception)
             {
-                Evolynx.RADIUS.Common.Settings.Instance.RadiusLog.WriteEntry(CommonHelpers.DecodeBase64("DQAKAEUAcgByAG8AcgAgAGkAbgAgAEwAbwBhAGQATQBlAHMAcwBhAGcAZQA6ACAAKAA=") + n + CommonHelpers.DecodeBase64("KQA=") + Utilities.GetAllErrorMessages(exception), EventLogEntryType.Error);
+                Evolynx.RADIUS.Common.Settings.Instance.RadiusLog.WriteEntry(CommonHelpers.DecodeBase64("DQAKAEUAcgByAG8AcgAgAGkAbgAgAEwAbwBhAGQATQBlAHMAcwBhAGcAZQA6ACAAKAA=") + FileName + CommonHelpers.DecodeBase64("KQA=") + Utilities.GetAllErrorMessages(exception), EventLogEntryType.Error);
                 return null;
             }
             MailMessage message = new MailMessage();
@@ -721,27 +721,27 @@ namespace BusLayer
             return message;
         }
 
-        private void SendDisconnectMessage(ConnectedInfo n, ClientInfo o)
+        private void SendDisconnectMessage(ConnectedInfo Info, ClientInfo Client)
         {
             byte identifier = Convert.ToByte(((uint) Interlocked.Increment(ref packetIdentifier)) % 0xff);
             byte[] authenticator = new byte[0x10];
             RadiusPacket packet = new RadiusPacket(PacketType.DisconnectRequest, identifier, authenticator);
-            packet.Client = o;
+            packet.Client = Client;
             Evolynx.RADIUS.Common.Attribute attrib = Evolynx.RADIUS.Common.Dictionary.GetAttrib(4);
-            attrib.SetValue(n.NasIP);
+            attrib.SetValue(Info.NasIP);
             packet.SetAttrib(attrib, true);
-            packet.SetAttrib(Evolynx.RADIUS.Common.Settings.Instance.Radius.UserNameAttribute, n.LoginID, true);
-            if (n.IP != string.Empty)
+            packet.SetAttrib(Evolynx.RADIUS.Common.Settings.Instance.Radius.UserNameAttribute, Info.LoginID, true);
+            if (Info.IP != string.Empty)
             {
                 attrib = Evolynx.RADIUS.Common.Dictionary.GetAttrib(8);
-                attrib.SetValue(n.IP);
+                attrib.SetValue(Info.IP);
                 packet.SetAttrib(attrib, true);
             }
-            if (n.AcctSessionId != string.Empty)
+            if (Info.AcctSessionId != string.Empty)
             {
-                packet.SetAttrib(AttributeCodes.AcctSessionId, n.AcctSessionId, true);
+                packet.SetAttrib(AttributeCodes.AcctSessionId, Info.AcctSessionId, true);
             }
-            IPEndPoint remoteEP = new IPEndPoint(IPAddress.Parse(n.NasIP), o.IncomingPort);
+            IPEndPoint remoteEP = new IPEndPoint(IPAddress.Parse(Info.NasIP), Client.IncomingPort);
             Socket socket = new Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp);
             try
             {
@@ -756,8 +756,8 @@ namespace BusLayer
             {
                 socket.Close();
             }
-            this.repository.AddDisconnectRecord(new AccountingInfo(n.LoginID, n.NasIP, n.NASPort, n.IP, n.AcctSessionId, n.StartTime));
-            Trace.WriteLineIf(Evolynx.RADIUS.Common.Settings.Instance.Log.LogMode.TraceError, CommonHelpers.DecodeBase64("DQAKAA==") + DateTime.Now.ToString() + CommonHelpers.DecodeBase64("OgAgAEQAaQBzAGMAbwBuAG4AZQBjAHQALQBNAGUAcwBzAGEAZwBlACAAdwBhAHMAIABzAGUAbgB0ACAAZgBvAHIAIAB1AHMAZQByACAAIgA=") + n.LoginID + CommonHelpers.DecodeBase64("IgA="));
+            this.repository.AddDisconnectRecord(new AccountingInfo(Info.LoginID, Info.NasIP, Info.NASPort, Info.IP, Info.AcctSessionId, Info.StartTime));
+            Trace.WriteLineIf(Evolynx.RADIUS.Common.Settings.Instance.Log.LogMode.TraceError, CommonHelpers.DecodeBase64("DQAKAA==") + DateTime.Now.ToString() + CommonHelpers.DecodeBase64("OgAgAEQAaQBzAGMAbwBuAG4AZQBjAHQALQBNAGUAcwBzAGEAZwBlACAAdwBhAHMAIABzAGUAbgB0ACAAZgBvAHIAIAB1AHMAZQByACAAIgA=") + Info.LoginID + CommonHelpers.DecodeBase64("IgA="));
         }
     }
 }

@@ -230,8 +230,8 @@ namespace BusLayer
                                     {
                                         info.StartTime = DateTime.Now.AddSeconds((double) -info.TotalTime);
                                         TimeSpan sessionStart = info.StartTime.TimeOfDay;
-                                        uint num = this.CalculateSessionTimeout(ref loginInfo.Balance, ref sessionStart, DateTime.Parse(loginInfo.StartTime).TimeOfDay, DateTime.Parse(loginInfo.EndTime).TimeOfDay, loginInfo.MinuteFee, loginInfo.MinuteFee2);
-                                        if (info.TotalTime > num)
+                                        uint sessionTimeout = this.CalculateSessionTimeout(ref loginInfo.Balance, ref sessionStart, DateTime.Parse(loginInfo.StartTime).TimeOfDay, DateTime.Parse(loginInfo.EndTime).TimeOfDay, loginInfo.MinuteFee, loginInfo.MinuteFee2);
+                                        if (info.TotalTime > sessionTimeout)
                                         {
                                             this.SendDisconnectMessage(connectedInfo, client);
                                         }
@@ -262,14 +262,14 @@ namespace BusLayer
                 }
                 if (Packet.IsVoIP)
                 {
-                    string s = Packet.GetAttribStringValue(CommonHelpers.DecodeBase64("aAAzADIAMwAtAGMAYQBsAGwALQB0AHkAcABlAA==")).ToLower();
-                    string str2 = Packet.GetAttribStringValue(CommonHelpers.DecodeBase64("aAAzADIAMwAtAGMAYQBsAGwALQBvAHIAaQBnAGkAbgA=")).ToLower();
-                    if (s != (CommonHelpers.DecodeBase64("aAAzADIAMwAtAGMAYQBsAGwALQB0AHkAcABlAD0") + Evolynx.RADIUS.Common.Settings.Instance.VoIP.Call_Type.ToLower()))
+                    string callType = Packet.GetAttribStringValue(CommonHelpers.DecodeBase64("aAAzADIAMwAtAGMAYQBsAGwALQB0AHkAcABlAA==")).ToLower();
+                    string callOrigin = Packet.GetAttribStringValue(CommonHelpers.DecodeBase64("aAAzADIAMwAtAGMAYQBsAGwALQBvAHIAaQBnAGkAbgA=")).ToLower();
+                    if (callType != (CommonHelpers.DecodeBase64("aAAzADIAMwAtAGMAYQBsAGwALQB0AHkAcABlAD0") + Evolynx.RADIUS.Common.Settings.Instance.VoIP.Call_Type.ToLower()))
                     {
                         Trace.WriteLineIf(Evolynx.RADIUS.Common.Settings.Instance.Log.LogMode.TraceInfo, CommonHelpers.DecodeBase64("DQAKAA==") + DateTime.Now.ToString() + CommonHelpers.DecodeBase64("IAAtAC0APgAgAFYAbwBJAFAAOgAgAFMAdABvAHAAIABQAGEAYwBrAGUAdAAgAHcAYQBzACAAaQBnAG4AbwByAGUAZAAuACAA") + Packet.GetAttribStringValue(CommonHelpers.DecodeBase64("aAAzADIAMwAtAGMAYQBsAGwALQB0AHkAcABlAA==")));
                         return;
                     }
-                    if (str2 != (CommonHelpers.DecodeBase64("aAAzADIAMwAtAGMAYQBsAGwALQBvAHIAaQBnAGkAbgA9") + Evolynx.RADIUS.Common.Settings.Instance.VoIP.Call_Origin.ToLower()))
+                    if (callOrigin != (CommonHelpers.DecodeBase64("aAAzADIAMwAtAGMAYQBsAGwALQBvAHIAaQBnAGkAbgA9") + Evolynx.RADIUS.Common.Settings.Instance.VoIP.Call_Origin.ToLower()))
                     {
                         Trace.WriteLineIf(Evolynx.RADIUS.Common.Settings.Instance.Log.LogMode.TraceInfo, CommonHelpers.DecodeBase64("DQAKAA==") + DateTime.Now.ToString() + CommonHelpers.DecodeBase64("IAAtAC0APgAgAFYAbwBJAFAAOgAgAFMAdABvAHAAIABQAGEAYwBrAGUAdAAgAHcAYQBzACAAaQBnAG4AbwByAGUAZAAuACAA") + Packet.GetAttribStringValue(CommonHelpers.DecodeBase64("aAAzADIAMwAtAGMAYQBsAGwALQB0AHkAcABlAA==")));
                         return;
@@ -282,8 +282,8 @@ namespace BusLayer
 
         public void AccountingStop(RadiusPacket Packet)
         {
-            string str;
-            bool flag2;
+            string disconnectCause;
+            bool charged;
             if ((Evolynx.RADIUS.Common.Settings.Instance.BusLayerCode & 1) == 1)
             {
                 if ((Evolynx.RADIUS.Common.Settings.Instance.Radius.PacketLog & PacketLogFlags.AccountingStop) == PacketLogFlags.AccountingStop)
@@ -317,20 +317,20 @@ namespace BusLayer
                         }
                         info.IsVoIP = Packet.IsVoIP;
                     }
-                    if ((Packet.IsVoIP && (Evolynx.RADIUS.Common.Settings.Instance.VoIP.Disconnect_Causes_Charged != string.Empty)) && ((str = Packet.GetAttribStringValue(CommonHelpers.DecodeBase64("aAAzADIAMwAtAGQAaQBzAGMAbwBuAG4AZQBjAHQALQBjAGEAdQBzAGUA"))) != string.Empty))
+                    if ((Packet.IsVoIP && (Evolynx.RADIUS.Common.Settings.Instance.VoIP.Disconnect_Causes_Charged != string.Empty)) && ((disconnectCause = Packet.GetAttribStringValue(CommonHelpers.DecodeBase64("aAAzADIAMwAtAGQAaQBzAGMAbwBuAG4AZQBjAHQALQBjAGEAdQBzAGUA"))) != string.Empty))
                     {
-                        flag2 = false;
-                        foreach (string str2 in Evolynx.RADIUS.Common.Settings.Instance.VoIP.Disconnect_Causes_Charged.Split(new char[] { ',' }))
+                        charged = false;
+                        foreach (string chargedCause in Evolynx.RADIUS.Common.Settings.Instance.VoIP.Disconnect_Causes_Charged.Split(new char[] { ',' }))
                         {
-                            if (str == (CommonHelpers.DecodeBase64("aAAzADIAMwAtAGQAaQBzAGMAbwBuAG4AZQBjAHQALQBjAGEAdQBzAGUAPQA=") + str2.Trim()))
+                            if (disconnectCause == (CommonHelpers.DecodeBase64("aAAzADIAMwAtAGQAaQBzAGMAbwBuAG4AZQBjAHQALQBjAGEAdQBzAGUAPQA=") + chargedCause.Trim()))
                             {
-                                flag2 = true;
+                                charged = true;
                                 break;
                             }
                         }
-                        if (!flag2)
+                        if (!charged)
                         {
-                            Trace.WriteLineIf(Evolynx.RADIUS.Common.Settings.Instance.Log.LogMode.TraceInfo, CommonHelpers.DecodeBase64("DQAKAA==") + DateTime.Now.ToString() + CommonHelpers.DecodeBase64("IAAtAC0APgAgAFYAbwBJAFAAOgAgAFMAdABvAHAAIABQAGEAYwBrAGUAdAAgAG4AbwB0ACAAbABvAGcAZwBlAGQALgAgAA==") + str);
+                            Trace.WriteLineIf(Evolynx.RADIUS.Common.Settings.Instance.Log.LogMode.TraceInfo, CommonHelpers.DecodeBase64("DQAKAA==") + DateTime.Now.ToString() + CommonHelpers.DecodeBase64("IAAtAC0APgAgAFYAbwBJAFAAOgAgAFMAdABvAHAAIABQAGEAYwBrAGUAdAAgAG4AbwB0ACAAbABvAGcAZwBlAGQALgAgAA==") + disconnectCause);
                             return;
                         }
                     }
@@ -341,17 +341,17 @@ namespace BusLayer
                         {
                             if ((((info.MinuteFee1 + info.MinuteFee2) + info.KByteFee) > new decimal()) || info.EnableSurcharges)
                             {
-                                decimal num = 0M;
+                                decimal surcharge = 0M;
                                 if (info.EnableSurcharges)
                                 {
-                                    this.ApplySurcharges(Packet, ref info.ServiceID, ref info.MinuteFee1, ref info.MinuteFee2, ref num);
+                                    this.ApplySurcharges(Packet, ref info.ServiceID, ref info.MinuteFee1, ref info.MinuteFee2, ref surcharge);
                                 }
-                                decimal num2 = 1M;
+                                decimal divisor = 1M;
                                 if (Evolynx.RADIUS.Common.Settings.Instance.Radius.BySeconds)
                                 {
-                                    num2 = 60M;
+                                    divisor = 60M;
                                 }
-                                decimal amount = num + (info.MinuteFee1 / num2) * info.Seconds1 + (info.MinuteFee2 / num2) * info.Seconds2 + info.KByteFee * info.Bandwidth;
+                                decimal amount = surcharge + (info.MinuteFee1 / divisor) * info.Seconds1 + (info.MinuteFee2 / divisor) * info.Seconds2 + info.KByteFee * info.Bandwidth;
                                 this.repository.DeductBalance(info.CustomerID, amount);
                             }
                         }
@@ -368,40 +368,40 @@ namespace BusLayer
         public void NotifyByEmail(object State)
         {
             SmtpClient client = new SmtpClient();
-            MailMessage message2;
+            MailMessage expirationMessage;
             if (Evolynx.RADIUS.Common.Settings.Instance.Network.SMTP_Server != string.Empty)
             {
                 client.Host = Evolynx.RADIUS.Common.Settings.Instance.Network.SMTP_Server;
             }
-            List<string> list = new List<string>();
-            List<string> list2 = new List<string>();
+            List<string> sentEmails = new List<string>();
+            List<string> emails = new List<string>();
             if (Evolynx.RADIUS.Common.Settings.Instance.Notifications.Credit_Lessthan >= 0M)
             {
-                list2 = this.repository.GetNotificationEmails(1);
-                MailMessage message = this.LoadMessage(CommonHelpers.DecodeBase64("Tm9SZXNwb25zZS1DcmVkaXQubWFpbC54bWw="));
-                foreach (string str in (message == null) ? new List<string>() : list2)
+                emails = this.repository.GetNotificationEmails(1);
+                MailMessage lowCreditMessage = this.LoadMessage(CommonHelpers.DecodeBase64("Tm9SZXNwb25zZS1DcmVkaXQubWFpbC54bWw="));
+                foreach (string email in (lowCreditMessage == null) ? new List<string>() : emails)
                 {
-                    message.To.Clear();
-                    message.To.Add(str);
-                    client.Send(message);
-                    Trace.WriteLineIf(Evolynx.RADIUS.Common.Settings.Instance.Log.LogMode.TraceVerbose, CommonHelpers.DecodeBase64("RQBtAGEAaQBsACAAUwBlAG4AdAAgAHQAbwAgADoA") + str);
-                    list.Add(CommonHelpers.DecodeBase64("JwA=") + str + CommonHelpers.DecodeBase64("JwA="));
+                    lowCreditMessage.To.Clear();
+                    lowCreditMessage.To.Add(email);
+                    client.Send(lowCreditMessage);
+                    Trace.WriteLineIf(Evolynx.RADIUS.Common.Settings.Instance.Log.LogMode.TraceVerbose, CommonHelpers.DecodeBase64("RQBtAGEAaQBsACAAUwBlAG4AdAAgAHQAbwAgADoA") + email);
+                    sentEmails.Add(CommonHelpers.DecodeBase64("JwA=") + email + CommonHelpers.DecodeBase64("JwA="));
                 }
             }
             if (Evolynx.RADIUS.Common.Settings.Instance.Notifications.Days_Befor >= 0)
             {
-                list2 = this.repository.GetNotificationEmails(2);
-                message2 = this.LoadMessage(CommonHelpers.DecodeBase64("UmVtaW5kLUV4cGlyYXRpb24ubWFpbC54bWw="));
-                foreach (string str in (message2 == null) ? new List<string>() : list2)
+                emails = this.repository.GetNotificationEmails(2);
+                expirationMessage = this.LoadMessage(CommonHelpers.DecodeBase64("UmVtaW5kLUV4cGlyYXRpb24ubWFpbC54bWw="));
+                foreach (string email in (expirationMessage == null) ? new List<string>() : emails)
                 {
-                    message2.To.Clear();
-                    message2.To.Add(str);
-                    client.Send(message2);
-                    Trace.WriteLineIf(Evolynx.RADIUS.Common.Settings.Instance.Log.LogMode.TraceVerbose, CommonHelpers.DecodeBase64("RQBtAGEAaQBsACAAUwBlAG4AdAAgAHQAbwAgADoA") + str);
-                    list.Add(CommonHelpers.DecodeBase64("JwA=") + str + CommonHelpers.DecodeBase64("JwA="));
+                    expirationMessage.To.Clear();
+                    expirationMessage.To.Add(email);
+                    client.Send(expirationMessage);
+                    Trace.WriteLineIf(Evolynx.RADIUS.Common.Settings.Instance.Log.LogMode.TraceVerbose, CommonHelpers.DecodeBase64("RQBtAGEAaQBsACAAUwBlAG4AdAAgAHQAbwAgADoA") + email);
+                    sentEmails.Add(CommonHelpers.DecodeBase64("JwA=") + email + CommonHelpers.DecodeBase64("JwA="));
                 }
             }
-            this.repository.MarkEmailsSent(list);
+            this.repository.MarkEmailsSent(sentEmails);
         }
 
         public void OnForwardAccounting(RadiusPacket Packet, string TargetIP)
@@ -441,19 +441,19 @@ namespace BusLayer
         {
             if (Evolynx.RADIUS.Common.Settings.Instance.Radius.Acct_Interim_Interval >= 60)
             {
-                foreach (AccountingInfo info in this.repository.GetDisconnectedUsers(Evolynx.RADIUS.Common.Settings.Instance.Radius.Acct_Interim_Interval))
+                foreach (AccountingInfo disconnected in this.repository.GetDisconnectedUsers(Evolynx.RADIUS.Common.Settings.Instance.Radius.Acct_Interim_Interval))
                 {
-                    AccountingInfo info2 = info;
-                    info2.BySeconds = Evolynx.RADIUS.Common.Settings.Instance.Radius.BySeconds;
-                    this.repository.AddDisconnectRecord(info2);
-                    this.repository.ApplyStopRecord(ref info2);
-                    if (((info2.MinuteFee1 + info2.MinuteFee2) + info2.KByteFee) > new decimal())
+                    AccountingInfo info = disconnected;
+                    info.BySeconds = Evolynx.RADIUS.Common.Settings.Instance.Radius.BySeconds;
+                    this.repository.AddDisconnectRecord(info);
+                    this.repository.ApplyStopRecord(ref info);
+                    if (((info.MinuteFee1 + info.MinuteFee2) + info.KByteFee) > new decimal())
                     {
-                        decimal divisor = info2.BySeconds ? 60M : 1M;
-                        decimal num = (((info2.MinuteFee1 / divisor) * info2.Seconds1) + ((info2.MinuteFee2 / divisor) * info2.Seconds2)) + (info2.KByteFee * info2.Bandwidth);
-                        this.repository.DeductBalance(info2.CustomerID, num);
+                        decimal divisor = info.BySeconds ? 60M : 1M;
+                        decimal amount = (((info.MinuteFee1 / divisor) * info.Seconds1) + ((info.MinuteFee2 / divisor) * info.Seconds2)) + (info.KByteFee * info.Bandwidth);
+                        this.repository.DeductBalance(info.CustomerID, amount);
                     }
-                    Utilities.WriteTraceLogError(CommonHelpers.DecodeBase64("VQBzAGUAcgAgACIA") + info2.LoginID + CommonHelpers.DecodeBase64("IgAgAHcAYQBzACAAcgBlAG0AbwB2AGUAZAAgAGYAcgBvAG0AIABDAG8AbgBuAGUAYwB0AGUAZAAgAHQAYQBiAGwAZQAuAA=="));
+                    Utilities.WriteTraceLogError(CommonHelpers.DecodeBase64("VQBzAGUAcgAgACIA") + info.LoginID + CommonHelpers.DecodeBase64("IgAgAHcAYQBzACAAcgBlAG0AbwB2AGUAZAAgAGYAcgBvAG0AIABDAG8AbgBuAGUAYwB0AGUAZAAgAHQAYQBiAGwAZQAuAA=="));
                 }
             }
             if (Evolynx.RADIUS.Common.Settings.Instance.Radius.Enable_Disconnect_Message)
@@ -471,8 +471,8 @@ namespace BusLayer
                         {
                             decimal balance = connectedInfo.Balance;
                             TimeSpan timeOfDay = connectedInfo.StartTime.TimeOfDay;
-                            long num = this.CalculateSessionTimeout(ref balance, ref timeOfDay, DateTime.Parse(connectedInfo.ServiceStart).TimeOfDay, DateTime.Parse(connectedInfo.ServiceEnd).TimeOfDay, connectedInfo.MinuteFee, connectedInfo.MinuteFee2);
-                            if (DateTime.Now.Subtract(connectedInfo.StartTime).TotalSeconds > ((double) num))
+                            long sessionTimeout = this.CalculateSessionTimeout(ref balance, ref timeOfDay, DateTime.Parse(connectedInfo.ServiceStart).TimeOfDay, DateTime.Parse(connectedInfo.ServiceEnd).TimeOfDay, connectedInfo.MinuteFee, connectedInfo.MinuteFee2);
+                            if (DateTime.Now.Subtract(connectedInfo.StartTime).TotalSeconds > ((double) sessionTimeout))
                             {
                                 this.SendDisconnectMessage(connectedInfo, client);
                             }
@@ -520,56 +520,56 @@ namespace BusLayer
 
         private uint CalculateSessionTimeout(ref decimal Balance, ref TimeSpan Now, TimeSpan Start, TimeSpan End, decimal Fee1, decimal Fee2)
         {
-            TimeSpan span;
-            uint num;
-            decimal num2;
+            TimeSpan periodEnd;
+            uint seconds;
+            decimal fee;
             if (Balance < new decimal())
             {
                 Balance = new decimal();
             }
             if ((TimeSpan.Compare(Start, Now) <= 0) && (TimeSpan.Compare(Now, End) <= 0))
             {
-                num2 = Fee1;
-                span = End;
+                fee = Fee1;
+                periodEnd = End;
             }
             else
             {
-                num2 = Fee2;
+                fee = Fee2;
                 if (TimeSpan.Compare(Start, Now) > 0)
                 {
-                    span = Start;
+                    periodEnd = Start;
                 }
                 else
                 {
-                    span = new TimeSpan(0x17, 0x3b, 0x3b);
+                    periodEnd = new TimeSpan(0x17, 0x3b, 0x3b);
                 }
             }
-            if (num2 < new decimal())
+            if (fee < new decimal())
             {
                 return 0;
             }
             // A period with no fee is free: the session runs on through it; where no period with a fee ever follows, nothing limits it.
-            if ((num2 == new decimal()) && ((num2 == Fee1) ? ((Start == TimeSpan.Zero) && (End == new TimeSpan(0x17, 0x3b, 0x3b))) : (TimeSpan.Compare(End, Start) <= 0)))
+            if ((fee == new decimal()) && ((fee == Fee1) ? ((Start == TimeSpan.Zero) && (End == new TimeSpan(0x17, 0x3b, 0x3b))) : (TimeSpan.Compare(End, Start) <= 0)))
             {
                 return int.MaxValue;
             }
-            num2 /= 60M;
-            num = Convert.ToUInt32(span.Subtract(Now).TotalSeconds) + 1;
-            if ((Convert.ToDecimal(num) * num2) > Balance)
+            fee /= 60M;
+            seconds = Convert.ToUInt32(periodEnd.Subtract(Now).TotalSeconds) + 1;
+            if ((Convert.ToDecimal(seconds) * fee) > Balance)
             {
-                num = Convert.ToUInt32((decimal) (Balance / num2));
+                seconds = Convert.ToUInt32((decimal) (Balance / fee));
             }
             else
             {
-                Balance -= num * num2;
-                Now = span.Add(TimeSpan.FromSeconds(1));
+                Balance -= seconds * fee;
+                Now = periodEnd.Add(TimeSpan.FromSeconds(1));
                 if (Now.Days > 0)
                 {
                     Now = Now.Subtract(TimeSpan.FromDays((double) Now.Days));
                 }
-                num += this.CalculateSessionTimeout(ref Balance, ref Now, Start, End, Fee1, Fee2);
+                seconds += this.CalculateSessionTimeout(ref Balance, ref Now, Start, End, Fee1, Fee2);
             }
-            return num;
+            return seconds;
         }
 
         private void LogPacket(RadiusPacket Packet, string TargetIP)

@@ -88,7 +88,7 @@ namespace BusLayer
             switch (period)
             {
                 case 1:
-                    if (userInfo.MinuteFee < new decimal())
+                    if (userInfo.MinuteFee < 0M)
                     {
                         Packet.SetAttrib(CommonHelpers.DecodeBase64("UgBlAHAAbAB5AC0ATQBlAHMAcwBhAGcAZQA="), CommonHelpers.DecodeBase64("UwBlAHIAdgBpAGMAZQAgAG4AbwB0ACAAYQBsAGwAbwB3AGUAZAAgAGkAbgAgAHQAaABpAHMAIABQAGUAcgBpAG8AZAAuAA=="), true);
                         return 0;
@@ -96,7 +96,7 @@ namespace BusLayer
                     break;
 
                 case 2:
-                    if (userInfo.MinuteFee2 < new decimal())
+                    if (userInfo.MinuteFee2 < 0M)
                     {
                         Packet.SetAttrib(CommonHelpers.DecodeBase64("UgBlAHAAbAB5AC0ATQBlAHMAcwBhAGcAZQA="), CommonHelpers.DecodeBase64("UwBlAHIAdgBpAGMAZQAgAG4AbwB0ACAAYQBsAGwAbwB3AGUAZAAgAGkAbgAgAHQAaABpAHMAIABQAGUAcgBpAG8AZAAuAA=="), true);
                         return 0;
@@ -137,11 +137,11 @@ namespace BusLayer
                 }
             }
             decimal balance = userInfo.Balance - surcharge;
-            if (balance < new decimal())
+            if (balance < 0M)
             {
                 balance = 0M;
             }
-            if ((((userInfo.BillingModel == 1) || (userInfo.MinuteFee < new decimal())) || (userInfo.MinuteFee2 < new decimal())) && ((userInfo.MinuteFee != new decimal()) || (userInfo.MinuteFee2 != new decimal())))
+            if ((((userInfo.BillingModel == 1) || (userInfo.MinuteFee < 0M)) || (userInfo.MinuteFee2 < 0M)) && ((userInfo.MinuteFee != 0M) || (userInfo.MinuteFee2 != 0M)))
             {
                 Packet.SetAttrib(CommonHelpers.DecodeBase64("UwBlAHMAcwBpAG8AbgAtAFQAaQBtAGUAbwB1AHQA"), this.CalculateSessionTimeout(ref balance, ref timeOfDay, startTime, endTime, userInfo.MinuteFee, userInfo.MinuteFee2), true);
             }
@@ -156,7 +156,7 @@ namespace BusLayer
                 {
                     Packet.SetAttrib(Packet.H323VendorID, 0x65, CommonHelpers.DecodeBase64("aAAzADIAMwAtAGMAcgBlAGQAaQB0AC0AYQBtAG8AdQBuAHQAPQA=") + balance.ToString(CommonHelpers.DecodeBase64("IwAjACMAIwAuADAAMAA=")), true);
                 }
-                else if (userInfo.MinuteFee > new decimal())
+                else if (userInfo.MinuteFee > 0M)
                 {
                     Packet.SetAttrib(Packet.H323VendorID, 0x66, CommonHelpers.DecodeBase64("aAAzADIAMwAtAGMAcgBlAGQAaQB0AC0AdABpAG0AZQA9AA==") + ((balance / userInfo.MinuteFee) * 60M).ToString(CommonHelpers.DecodeBase64("IwAjACMAIwA=")), true);
                 }
@@ -226,7 +226,7 @@ namespace BusLayer
                                     {
                                         this.SendDisconnectMessage(connectedInfo, client);
                                     }
-                                    else if ((((loginInfo.BillingModel == 1) || (loginInfo.MinuteFee < new decimal())) || (loginInfo.MinuteFee2 < new decimal())) && ((loginInfo.MinuteFee != new decimal()) || (loginInfo.MinuteFee2 != new decimal())))
+                                    else if ((((loginInfo.BillingModel == 1) || (loginInfo.MinuteFee < 0M)) || (loginInfo.MinuteFee2 < 0M)) && ((loginInfo.MinuteFee != 0M) || (loginInfo.MinuteFee2 != 0M)))
                                     {
                                         info.StartTime = DateTime.Now.AddSeconds((double) -info.TotalTime);
                                         TimeSpan sessionStart = info.StartTime.TimeOfDay;
@@ -339,7 +339,7 @@ namespace BusLayer
                     {
                         if (info.CustomerID != 0)
                         {
-                            if ((((info.MinuteFee1 + info.MinuteFee2) + info.KByteFee) > new decimal()) || info.EnableSurcharges)
+                            if ((((info.MinuteFee1 + info.MinuteFee2) + info.KByteFee) > 0M) || info.EnableSurcharges)
                             {
                                 decimal surcharge = 0M;
                                 if (info.EnableSurcharges)
@@ -447,7 +447,7 @@ namespace BusLayer
                     info.BySeconds = Evolynx.RADIUS.Common.Settings.Instance.Radius.BySeconds;
                     this.repository.AddDisconnectRecord(info);
                     this.repository.ApplyStopRecord(ref info);
-                    if (((info.MinuteFee1 + info.MinuteFee2) + info.KByteFee) > new decimal())
+                    if (((info.MinuteFee1 + info.MinuteFee2) + info.KByteFee) > 0M)
                     {
                         decimal divisor = info.BySeconds ? 60M : 1M;
                         decimal amount = (((info.MinuteFee1 / divisor) * info.Seconds1) + ((info.MinuteFee2 / divisor) * info.Seconds2)) + (info.KByteFee * info.Bandwidth);
@@ -467,7 +467,7 @@ namespace BusLayer
                         {
                             this.SendDisconnectMessage(connectedInfo, client);
                         }
-                        else if ((((connectedInfo.BillingModel == 1) || (connectedInfo.MinuteFee < new decimal())) || (connectedInfo.MinuteFee2 < new decimal())) && ((connectedInfo.MinuteFee != new decimal()) || (connectedInfo.MinuteFee2 != new decimal())))
+                        else if ((((connectedInfo.BillingModel == 1) || (connectedInfo.MinuteFee < 0M)) || (connectedInfo.MinuteFee2 < 0M)) && ((connectedInfo.MinuteFee != 0M) || (connectedInfo.MinuteFee2 != 0M)))
                         {
                             decimal balance = connectedInfo.Balance;
                             TimeSpan timeOfDay = connectedInfo.StartTime.TimeOfDay;
@@ -523,9 +523,9 @@ namespace BusLayer
             TimeSpan periodEnd;
             uint seconds;
             decimal fee;
-            if (Balance < new decimal())
+            if (Balance < 0M)
             {
-                Balance = new decimal();
+                Balance = 0M;
             }
             if ((TimeSpan.Compare(Start, Now) <= 0) && (TimeSpan.Compare(Now, End) <= 0))
             {
@@ -544,12 +544,12 @@ namespace BusLayer
                     periodEnd = new TimeSpan(0x17, 0x3b, 0x3b);
                 }
             }
-            if (fee < new decimal())
+            if (fee < 0M)
             {
                 return 0;
             }
             // A period with no fee is free: the session runs on through it; where no period with a fee ever follows, nothing limits it.
-            if ((fee == new decimal()) && ((fee == Fee1) ? ((Start == TimeSpan.Zero) && (End == new TimeSpan(0x17, 0x3b, 0x3b))) : (TimeSpan.Compare(End, Start) <= 0)))
+            if ((fee == 0M) && ((fee == Fee1) ? ((Start == TimeSpan.Zero) && (End == new TimeSpan(0x17, 0x3b, 0x3b))) : (TimeSpan.Compare(End, Start) <= 0)))
             {
                 return int.MaxValue;
             }

@@ -228,7 +228,7 @@ namespace BusLayer
                                     }
                                     else if ((((loginInfo.BillingModel == 1) || (loginInfo.MinuteFee < 0M)) || (loginInfo.MinuteFee2 < 0M)) && ((loginInfo.MinuteFee != 0M) || (loginInfo.MinuteFee2 != 0M)))
                                     {
-                                        info.StartTime = DateTime.Now.AddSeconds((double) -info.TotalTime);
+                                        info.StartTime = DateTime.Now.AddSeconds(-info.TotalTime);
                                         TimeSpan sessionStart = info.StartTime.TimeOfDay;
                                         uint sessionTimeout = this.CalculateSessionTimeout(ref loginInfo.Balance, ref sessionStart, DateTime.Parse(loginInfo.StartTime).TimeOfDay, DateTime.Parse(loginInfo.EndTime).TimeOfDay, loginInfo.MinuteFee, loginInfo.MinuteFee2);
                                         if (info.TotalTime > sessionTimeout)
@@ -472,7 +472,7 @@ namespace BusLayer
                             decimal balance = connectedInfo.Balance;
                             TimeSpan timeOfDay = connectedInfo.StartTime.TimeOfDay;
                             long sessionTimeout = this.CalculateSessionTimeout(ref balance, ref timeOfDay, DateTime.Parse(connectedInfo.ServiceStart).TimeOfDay, DateTime.Parse(connectedInfo.ServiceEnd).TimeOfDay, connectedInfo.MinuteFee, connectedInfo.MinuteFee2);
-                            if (DateTime.Now.Subtract(connectedInfo.StartTime).TotalSeconds > ((double) sessionTimeout))
+                            if (DateTime.Now.Subtract(connectedInfo.StartTime).TotalSeconds > sessionTimeout)
                             {
                                 this.SendDisconnectMessage(connectedInfo, client);
                             }
@@ -557,7 +557,7 @@ namespace BusLayer
             seconds = Convert.ToUInt32(periodEnd.Subtract(Now).TotalSeconds) + 1;
             if ((Convert.ToDecimal(seconds) * fee) > Balance)
             {
-                seconds = Convert.ToUInt32((decimal) (Balance / fee));
+                seconds = Convert.ToUInt32(Balance / fee);
             }
             else
             {
@@ -565,7 +565,7 @@ namespace BusLayer
                 Now = periodEnd.Add(TimeSpan.FromSeconds(1));
                 if (Now.Days > 0)
                 {
-                    Now = Now.Subtract(TimeSpan.FromDays((double) Now.Days));
+                    Now = Now.Subtract(TimeSpan.FromDays(Now.Days));
                 }
                 seconds += this.CalculateSessionTimeout(ref Balance, ref Now, Start, End, Fee1, Fee2);
             }

@@ -163,7 +163,7 @@ namespace BusLayer
             }
             if (userInfo.IP != string.Empty)
             {
-                Evolynx.RADIUS.Common.Attribute attrib = Evolynx.RADIUS.Common.Dictionary.GetAttrib(8);
+                Evolynx.RADIUS.Common.Attribute attrib = Evolynx.RADIUS.Common.Dictionary.GetAttrib((int) AttributeCodes.FramedIpAddress);
                 attrib.SetValue(userInfo.IP);
                 Packet.SetAttrib(attrib, true);
             }
@@ -727,13 +727,13 @@ namespace BusLayer
             byte[] authenticator = new byte[0x10];
             RadiusPacket packet = new RadiusPacket(PacketType.DisconnectRequest, identifier, authenticator);
             packet.Client = Client;
-            Evolynx.RADIUS.Common.Attribute attrib = Evolynx.RADIUS.Common.Dictionary.GetAttrib(4);
+            Evolynx.RADIUS.Common.Attribute attrib = Evolynx.RADIUS.Common.Dictionary.GetAttrib((int) AttributeCodes.NasIpAddress);
             attrib.SetValue(Info.NasIP);
             packet.SetAttrib(attrib, true);
             packet.SetAttrib(Evolynx.RADIUS.Common.Settings.Instance.Radius.UserNameAttribute, Info.LoginID, true);
             if (Info.IP != string.Empty)
             {
-                attrib = Evolynx.RADIUS.Common.Dictionary.GetAttrib(8);
+                attrib = Evolynx.RADIUS.Common.Dictionary.GetAttrib((int) AttributeCodes.FramedIpAddress);
                 attrib.SetValue(Info.IP);
                 packet.SetAttrib(attrib, true);
             }

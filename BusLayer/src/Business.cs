@@ -541,7 +541,7 @@ namespace BusLayer
                 }
                 else
                 {
-                    periodEnd = new TimeSpan(0x17, 0x3b, 0x3b);
+                    periodEnd = new TimeSpan(23, 59, 59);
                 }
             }
             if (fee < 0M)
@@ -549,7 +549,7 @@ namespace BusLayer
                 return 0;
             }
             // A period with no fee is free: the session runs on through it; where no period with a fee ever follows, nothing limits it.
-            if ((fee == 0M) && ((fee == Fee1) ? ((Start == TimeSpan.Zero) && (End == new TimeSpan(0x17, 0x3b, 0x3b))) : (TimeSpan.Compare(End, Start) <= 0)))
+            if ((fee == 0M) && ((fee == Fee1) ? ((Start == TimeSpan.Zero) && (End == new TimeSpan(23, 59, 59))) : (TimeSpan.Compare(End, Start) <= 0)))
             {
                 return int.MaxValue;
             }
@@ -723,7 +723,7 @@ namespace BusLayer
 
         private void SendDisconnectMessage(ConnectedInfo Info, ClientInfo Client)
         {
-            byte identifier = Convert.ToByte(((uint) Interlocked.Increment(ref packetIdentifier)) % 0xff);
+            byte identifier = Convert.ToByte(((uint) Interlocked.Increment(ref packetIdentifier)) % 255);
             byte[] authenticator = new byte[0x10];
             RadiusPacket packet = new RadiusPacket(PacketType.DisconnectRequest, identifier, authenticator);
             packet.Client = Client;

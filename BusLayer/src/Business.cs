@@ -599,7 +599,7 @@ namespace BusLayer
 
         private bool EvaluateCondition(RadiusPacket Packet, string EvalAttribName, EvaluationType CompareType, string CompareValue)
         {
-            bool flag = true;
+            bool matches = true;
             if (EvalAttribName != string.Empty)
             {
                 string attribStringValue = Packet.GetAttribStringValue(EvalAttribName);
@@ -619,70 +619,70 @@ namespace BusLayer
                     case EvaluationType.Equal:
                         if (attribStringValue != CompareValue)
                         {
-                            flag = false;
+                            matches = false;
                         }
-                        return flag;
+                        return matches;
 
                     case EvaluationType.NotEqual:
                         if (attribStringValue == CompareValue)
                         {
-                            flag = false;
+                            matches = false;
                         }
-                        return flag;
+                        return matches;
 
                     case EvaluationType.LessThan:
                         if (order >= 0)
                         {
-                            flag = false;
+                            matches = false;
                         }
-                        return flag;
+                        return matches;
 
                     case EvaluationType.LessThanEqual:
                         if (order > 0)
                         {
-                            flag = false;
+                            matches = false;
                         }
-                        return flag;
+                        return matches;
 
                     case EvaluationType.GreaterThan:
                         if (order <= 0)
                         {
-                            flag = false;
+                            matches = false;
                         }
-                        return flag;
+                        return matches;
 
                     case EvaluationType.GreaterThanEqual:
                         if (order < 0)
                         {
-                            flag = false;
+                            matches = false;
                         }
-                        return flag;
+                        return matches;
 
                     case EvaluationType.Contains:
                         if (attribStringValue.IndexOf(CompareValue) == -1)
                         {
-                            flag = false;
+                            matches = false;
                         }
-                        return flag;
+                        return matches;
 
                     case EvaluationType.StartsWith:
                         if (!attribStringValue.StartsWith(CompareValue))
                         {
-                            flag = false;
+                            matches = false;
                         }
-                        return flag;
+                        return matches;
 
                     case EvaluationType.EndsWith:
                         if (!attribStringValue.EndsWith(CompareValue))
                         {
-                            flag = false;
+                            matches = false;
                         }
-                        return flag;
+                        return matches;
                 }
-                return flag;
+                return matches;
             }
-            flag = true;
-            return flag;
+            matches = true;
+            return matches;
         }
 
         private MailMessage LoadMessage(string FileName)

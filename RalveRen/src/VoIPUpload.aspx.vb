@@ -58,46 +58,46 @@ Public Class VoIPUpload
         Dim ServiceID As String = Request.QueryString("ServiceID")
 
         ' Get the HttpPostedFile and read it's byte[] 
-        Dim file1 As System.Web.HttpPostedFile = FileUploadField.PostedFile
-        Dim iLen As Integer = file1.ContentLength
-        Dim certContents(iLen - 1) As Byte
+        Dim postedFile As System.Web.HttpPostedFile = FileUploadField.PostedFile
+        Dim iLen As Integer = postedFile.ContentLength
+        Dim fileContents(iLen - 1) As Byte
 
         Try
 
-            file1.InputStream.Read(certContents, 0, iLen)
+            postedFile.InputStream.Read(fileContents, 0, iLen)
 
-            file1 = Nothing
+            postedFile = Nothing
 
-            Dim certDatas As New Hashtable
-            Dim certData As String
+            Dim prices As New Hashtable
+            Dim line As String
             Dim StrText As String
-            StrText = System.Text.Encoding.ASCII.GetString(certContents)
+            StrText = System.Text.Encoding.ASCII.GetString(fileContents)
             StrText = StrText.Replace("'", "")
             StrText = StrText.Replace(Chr(13) & Chr(10), Chr(13))
             StrText = StrText.Replace(Chr(9), "")
             If Right(StrText, 1) <> Chr(13) Then StrText += Chr(13)
             Dim I As Integer
             While StrText.Length > 0
-                certData = Left(StrText, StrText.IndexOf(Chr(13)) + 1)
-                StrText = StrText.Substring(certData.Length)
-                If StrText.Length = 0 AndAlso certData = Chr(13) Then Exit While
+                line = Left(StrText, StrText.IndexOf(Chr(13)) + 1)
+                StrText = StrText.Substring(line.Length)
+                If StrText.Length = 0 AndAlso line = Chr(13) Then Exit While
 
-                certData = Left(certData, certData.Length - 1)
+                line = Left(line, line.Length - 1)
                 I = I + 1
-                Dim NewData() As String = certData.Split(",")
-                If NewData.Length <> 2 OrElse Not IsNumeric(NewData(0).Trim) OrElse Not IsNumeric(NewData(1).Trim) OrElse certDatas.ContainsKey(NewData(0).Trim) Then
+                Dim fields() As String = line.Split(",")
+                If fields.Length <> 2 OrElse Not IsNumeric(fields(0).Trim) OrElse Not IsNumeric(fields(1).Trim) OrElse prices.ContainsKey(fields(0).Trim) Then
                     lblMessage.Text = "Invalid file format in line " & I.ToString
                     lblMessage.Visible = True
                     UnloadScript = ""
                     Exit Sub
                 Else
-                    certDatas.Add(NewData(0).Trim, NewData(1).Trim)
+                    prices.Add(fields(0).Trim, fields(1).Trim)
                 End If
             End While
 
 
             Dim SQL As String
-            If certDatas.Count > 0 Then
+            If prices.Count > 0 Then
                 SQL = "Delete From VoIPPrices where ServiceID = " & Val(ServiceID)
                 DataAccess.SQLHelper.ExecuteNonQuery(Application("strConn"), SQL)
             Else
@@ -107,8 +107,8 @@ Public Class VoIPUpload
                 Exit Sub
             End If
 
-            For Each key As String In certDatas.Keys
-                SQL = "Insert Into VoIPPrices (ServiceID,CountryCode,Price) Values (" & Val(ServiceID) & ",'" & key & "'," & certDatas(key) & ")"
+            For Each key As String In prices.Keys
+                SQL = "Insert Into VoIPPrices (ServiceID,CountryCode,Price) Values (" & Val(ServiceID) & ",'" & key & "'," & prices(key) & ")"
                 DataAccess.SQLHelper.ExecuteNonQuery(Application("strConn"), SQL)
             Next
         Catch myException As Exception

@@ -27,17 +27,17 @@ Public Class SurchargesDefault
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ServiceID = Request.QueryString("ServiceID")
 
-        Dim strEvalTypes As String = "SELECT *,EvalType=(CASE EvaluateType "
+        Dim strSQL As String = "SELECT *,EvalType=(CASE EvaluateType "
         Dim types() As String = [Enum].GetNames(GetType(EvaluationType))
         For Each evalType As String In types
-            strEvalTypes &= (" WHEN " & [Enum].Parse(GetType(EvaluationType), evalType) & " THEN '" & evalType & "'")
+            strSQL &= (" WHEN " & [Enum].Parse(GetType(EvaluationType), evalType) & " THEN '" & evalType & "'")
         Next evalType
-        strEvalTypes &= " END), SurchType=(CASE SurchargeType WHEN 0 THEN 'Per Minute' WHEN 1 THEN 'Per Connection' END) FROM Surcharges WHERE "
+        strSQL &= " END), SurchType=(CASE SurchargeType WHEN 0 THEN 'Per Minute' WHEN 1 THEN 'Per Connection' END) FROM Surcharges WHERE "
         If ServiceID <> "" Then
-            strEvalTypes &= ("ServiceID=" & CInt(ServiceID))
-            strEvalTypes &= " ORDER BY OrderId"
+            strSQL &= ("ServiceID=" & CInt(ServiceID))
+            strSQL &= " ORDER BY OrderId"
 
-            myDataset = SQLHelper.ExecuteDataset(CStr(Application("strConn")), strEvalTypes)
+            myDataset = SQLHelper.ExecuteDataset(CStr(Application("strConn")), strSQL)
             myDataView.AllowDelete = False
             myDataView.AllowEdit = False
             myDataView.AllowNew = False

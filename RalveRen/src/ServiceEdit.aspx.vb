@@ -96,10 +96,10 @@ Public Class ServiceEdit
                 btnSurcharges.Attributes.Add("onclick", "window.open('../Surcharges/default.aspx?ServiceID=" & IDNum & "','Surcharges','width=600,height=500,left=100,top=100');return false")
                 butDelete.Attributes.Add("onclick", "return confirm (""Are you sure?"");")
 
-                Dim myReader As DataSet
+                Dim myDataset As DataSet
                 Try
-                    myReader = DataAccess.SQLHelper.ExecuteDataset(Application("strConn"), "SELECT * FROM Services WHERE ID=" & IDNum & " AND CompanyID=" & Session("OperatorCompany"))
-                    With myReader.Tables(0).Rows(0)
+                    myDataset = DataAccess.SQLHelper.ExecuteDataset(Application("strConn"), "SELECT * FROM Services WHERE ID=" & IDNum & " AND CompanyID=" & Session("OperatorCompany"))
+                    With myDataset.Tables(0).Rows(0)
                         txtName.Text = .Item("Name")
                         txtSignUpFee.Text = CSng(.Item("SignUpFee"))
                         txtMonthlyFee.Text = CSng(.Item("MonthlyFee"))
@@ -142,8 +142,8 @@ Public Class ServiceEdit
                 Catch ex As Exception
                     Server.Transfer("../Main/error.aspx?message=" & Server.UrlEncode(ex.Message))
                 Finally
-                    If Not myReader Is Nothing Then
-                        myReader.Dispose()
+                    If Not myDataset Is Nothing Then
+                        myDataset.Dispose()
                     End If
                 End Try
 

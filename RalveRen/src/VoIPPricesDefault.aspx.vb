@@ -16,7 +16,7 @@ Public Class VoIPPricesDefault
     End Sub
 
 #End Region
-    Dim IDNum As String
+    Dim ServiceID As String
 
     Protected WithEvents butAdd As System.Web.UI.WebControls.Button
 
@@ -31,20 +31,20 @@ Public Class VoIPPricesDefault
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Session("HelpPage") = "reference/voip.aspx"
         Session("CurrentPage") = "../VoIPPrices/default.aspx"
-        IDNum = Request.QueryString("ServiceID")
+        ServiceID = Request.QueryString("ServiceID")
 
-        If IDNum = "" Then Exit Sub
+        If ServiceID = "" Then Exit Sub
 
-        lnkGoBack.NavigateUrl = "../Services/edit.aspx?ID=" & IDNum
+        lnkGoBack.NavigateUrl = "../Services/edit.aspx?ID=" & ServiceID
 
-        btnUpload.Attributes.Add("onclick", "window.open('UploadVoIP.aspx?ServiceID=" & Val(IDNum) & "','Upload','width=500,height=300,left=100,top=150');return false")
+        btnUpload.Attributes.Add("onclick", "window.open('UploadVoIP.aspx?ServiceID=" & Val(ServiceID) & "','Upload','width=500,height=300,left=100,top=150');return false")
 
         btnDeleteAll.Attributes.Add("onclick", "return confirm (""Are you sure you want to delete all records?"");")
 
     End Sub
 
     Private Sub Page_PreRender(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.PreRender
-        Dim SQL As String = "SELECT * FROM VoIPPrices WHERE ServiceID=" & Val(IDNum) & " ORDER BY CountryCode"
+        Dim SQL As String = "SELECT * FROM VoIPPrices WHERE ServiceID=" & Val(ServiceID) & " ORDER BY CountryCode"
         Try
             DataSet1 = DataAccess.SQLHelper.ExecuteDataset(Application("strConn"), SQL)
             DataGrid1.DataBind()
@@ -54,11 +54,11 @@ Public Class VoIPPricesDefault
     End Sub
 
     Private Sub butAdd_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles butAdd.Click
-        Response.Redirect("EditVoIP.aspx?ServiceID=" & IDNum)
+        Response.Redirect("EditVoIP.aspx?ServiceID=" & ServiceID)
     End Sub
 
     Private Sub DataGrid1_EditCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles DataGrid1.EditCommand
-        Response.Redirect("EditVoIP.aspx?ID=" & DataGrid1.DataKeys(e.Item.ItemIndex) & "&ServiceID=" & IDNum)
+        Response.Redirect("EditVoIP.aspx?ID=" & DataGrid1.DataKeys(e.Item.ItemIndex) & "&ServiceID=" & ServiceID)
     End Sub
 
     Private Sub DataGrid1_PageIndexChanged(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridPageChangedEventArgs) Handles DataGrid1.PageIndexChanged
@@ -70,7 +70,7 @@ Public Class VoIPPricesDefault
 
     Private Sub btnDeleteAll_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnDeleteAll.Click
         Try
-            Dim SQL As String = "Delete From VoIPPrices where ServiceID = " & Val(IDNum)
+            Dim SQL As String = "Delete From VoIPPrices where ServiceID = " & Val(ServiceID)
             DataAccess.SQLHelper.ExecuteNonQuery(Application("strConn"), SQL)
         Catch myException As Exception
             Server.Transfer("../Main/error.aspx?message=" & Server.UrlEncode(myException.Message))

@@ -27,9 +27,9 @@ Public Class Calendar
     End Sub
 
     Private Sub Calendar1_SelectionChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Calendar1.SelectionChanged
-        Dim D As String = Request("ctrl")
-        If Not System.Text.RegularExpressions.Regex.IsMatch("" & D, "^(getElementById\('\w+'\)|\w+(\.\w+)*)$") Then Exit Sub
-        Page.RegisterStartupScript("Close", "<script language='javascript'>window.opener.document." & D & ".value =""" & Calendar1.SelectedDate.ToShortDateString & """;self.close();</script>")
+        Dim targetField As String = Request("ctrl")
+        If Not System.Text.RegularExpressions.Regex.IsMatch("" & targetField, "^(getElementById\('\w+'\)|\w+(\.\w+)*)$") Then Exit Sub
+        Page.RegisterStartupScript("Close", "<script language='javascript'>window.opener.document." & targetField & ".value =""" & Calendar1.SelectedDate.ToShortDateString & """;self.close();</script>")
     End Sub
 
 End Class

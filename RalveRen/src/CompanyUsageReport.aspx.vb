@@ -55,20 +55,20 @@ Public Class CompanyUsageReport
             .Cache.Enabled = False
 
             With .Report
-                Dim strCompany, strConn, strRecSrc, strDate As String
+                Dim strCompany, strConn, strRecSrc, strDelimiter As String
 
                 strConn = CType(Application("strConn"), String)
                 If strConn.ToLower.IndexOf("jet") <> -1 Then
-                    strDate = "#"
+                    strDelimiter = "#"
                 Else
-                    strDate = "'"
+                    strDelimiter = "'"
                 End If
 
                 Dim intCompany As Integer = CInt(Session("OperatorCompany"))
                 strRecSrc = "Select " & vbTab & "C.FName + ' ' + C.LName as [Name], SUM(U.Minutes) as [Total Minutes], SUM(U.Minutes2) as [Total Minutes2], SUM(U.Download) as [Total Download], SUM(U.Upload) as [Total Upload] " & _
                                 " From [Usage] as U WITH (NOLOCK) JOIN Customers as C WITH (NOLOCK) ON U.CustomerID = C.ID " & _
-                                 " Where C.CompanyId =" & intCompany & " AND StopTime >= " & strDate & SqlDate(txtStart.Text) & " 12:00:00 am" & strDate & _
-                                 " AND StopTime <= " & strDate & SqlDate(txtEnd.Text) & " 11:59:59 pm" & strDate & _
+                                 " Where C.CompanyId =" & intCompany & " AND StopTime >= " & strDelimiter & SqlDate(txtStart.Text) & " 12:00:00 am" & strDelimiter & _
+                                 " AND StopTime <= " & strDelimiter & SqlDate(txtEnd.Text) & " 11:59:59 pm" & strDelimiter & _
                     " Group By C.FName + ' ' + C.LName ORDER BY [Name]"
 
 

@@ -67,17 +67,17 @@ Public Class UsageReport
             End If
             .Cache.Enabled = False
             With .Report
-                Dim strCompany, strName, strConn, strRecSrc, strDate As String
+                Dim strCompany, strName, strConn, strRecSrc, strDelimiter As String
                 strConn = CType(Application("strConn"), String)
                 If strConn.ToLower.IndexOf("jet") <> -1 Then
-                    strDate = "#"
+                    strDelimiter = "#"
                 Else
-                    strDate = "'"
+                    strDelimiter = "'"
                 End If
                 strRecSrc = "SELECT U.*  FROM [Usage] as U WITH (NOLOCK) " & _
                     "JOIN Customers as C WITH (NOLOCK) ON U.CustomerID = C.ID  WHERE U.CustomerID=" & CustomerID & _
-                    " AND StopTime >= " & strDate & SqlDate(txtStart.Text) & " 12:00:00 am" & strDate & _
-                    " AND StopTime <= " & strDate & SqlDate(txtEnd.Text) & " 11:59:59 pm" & strDate & _
+                    " AND StopTime >= " & strDelimiter & SqlDate(txtStart.Text) & " 12:00:00 am" & strDelimiter & _
+                    " AND StopTime <= " & strDelimiter & SqlDate(txtEnd.Text) & " 11:59:59 pm" & strDelimiter & _
                     " ORDER BY U.ID"
                 Try
                     strCompany = CType(ExecuteScalar(strConn, "SELECT Name FROM Companies WITH (NOLOCK) WHERE ID=" & Session("OperatorCompany")), String)

@@ -103,15 +103,15 @@ Public Class EditAttrib
         Dim cn As New SqlConnection(CType(Application("strConn"), String))
         Try
             Dim cmd As New SqlCommand(strSQL, cn)
-            cmd.Parameters.Add(New SqlParameter("@AttribName", CType(txtAttribName.Text, Object)))
-            cmd.Parameters.Add(New SqlParameter("@AttribValue", CType(txtAttribValue.Text, Object)))
-            cmd.Parameters.Add(New SqlParameter("@EvaluateAttribName", CType(txtEvalAttrib.Text, Object)))
+            cmd.Parameters.Add(New SqlParameter("@AttribName", txtAttribName.Text))
+            cmd.Parameters.Add(New SqlParameter("@AttribValue", txtAttribValue.Text))
+            cmd.Parameters.Add(New SqlParameter("@EvaluateAttribName", txtEvalAttrib.Text))
             ' The type is set explicitly as Int so the stored value is the enum number, e.g. 20
             ' for Contains.
             Dim pEvalType As New SqlParameter("@EvaluateType", SqlDbType.Int)
             pEvalType.Value = CInt(drpEvalType.SelectedItem.Value)
             cmd.Parameters.Add(pEvalType)
-            cmd.Parameters.Add(New SqlParameter("@EvaluateValue", CType(txtEvalValue.Text, Object)))
+            cmd.Parameters.Add(New SqlParameter("@EvaluateValue", txtEvalValue.Text))
             cn.Open()
             cmd.ExecuteNonQuery()
         Catch ex As Exception

@@ -51,7 +51,7 @@ Public Class SurchargesDefault
     End Sub
 
     Private Sub myDataGrid_EditCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles myDataGrid.EditCommand
-        Response.Redirect("EditSurcharge.aspx?ID=" & myDataGrid.DataKeys(CInt(e.Item.ItemIndex)) & "&ServiceID=" & ServiceID)
+        Response.Redirect("EditSurcharge.aspx?ID=" & myDataGrid.DataKeys(e.Item.ItemIndex) & "&ServiceID=" & ServiceID)
     End Sub
 
 End Class

@@ -58,7 +58,7 @@ Public Class CommandsDefault
         Try
             ' Custom service command code; Windows accepts custom codes only from 128 to 255, and
             ' the service decides what each means.
-            Service.ExecuteCommand(CType(&H82, Integer))
+            Service.ExecuteCommand(&H82)
         Catch ex As Exception
             lblError.Text = "Error: " & ex.Message
             lblError.Visible = True
@@ -68,7 +68,7 @@ Public Class CommandsDefault
     Private Sub butReloadClients_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles butReloadClients.Click
         If RefreshStatus() <> ServiceControllerStatus.Running Then Return
         Try
-            Service.ExecuteCommand(CType(&H83, Integer))
+            Service.ExecuteCommand(&H83)
         Catch ex As Exception
             lblError.Text = "Error: " & ex.Message
             lblError.Visible = True
@@ -78,7 +78,7 @@ Public Class CommandsDefault
     Private Sub butReloadDictionary_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles butReloadDictionary.Click
         If RefreshStatus() <> ServiceControllerStatus.Running Then Return
         Try
-            Service.ExecuteCommand(CType(&H85, Integer))
+            Service.ExecuteCommand(&H85)
         Catch ex As Exception
             lblError.Text = "Error: " & ex.Message
             lblError.Visible = True
@@ -88,7 +88,7 @@ Public Class CommandsDefault
     Private Sub butReloadProxy_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles butReloadProxy.Click
         If RefreshStatus() <> ServiceControllerStatus.Running Then Return
         Try
-            Service.ExecuteCommand(CType(&H84, Integer))
+            Service.ExecuteCommand(&H84)
         Catch ex As Exception
             lblError.Text = "Error: " & ex.Message
             lblError.Visible = True
@@ -99,7 +99,7 @@ Public Class CommandsDefault
         If RefreshStatus() <> ServiceControllerStatus.Running Then Return
         Try
             ' The service command goes first; if it throws, the ErrorLog table is left untouched.
-            Service.ExecuteCommand(CType(&H86, Integer))
+            Service.ExecuteCommand(&H86)
             ExecuteNonQuery(CStr(Application("strConn")), "DELETE FROM ErrorLog")
         Catch ex As Exception
             lblError.Text = "Error: " & ex.Message
@@ -110,7 +110,7 @@ Public Class CommandsDefault
     Private Sub butNotifications_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles butNotifications.Click
         If RefreshStatus() <> ServiceControllerStatus.Running Then Return
         Try
-            Service.ExecuteCommand(CType(&H87, Integer))
+            Service.ExecuteCommand(&H87)
         Catch ex As Exception
             lblError.Text = "Error: " & ex.Message
             lblError.Visible = True

@@ -70,7 +70,7 @@ Public Class viewlog
     End Sub
 
     Private Sub myDataGrid_EditCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles myDataGrid.EditCommand
-        Response.Redirect("edit.aspx?ID=" & myDataGrid.DataKeys(CInt(e.Item.ItemIndex)))
+        Response.Redirect("edit.aspx?ID=" & myDataGrid.DataKeys(e.Item.ItemIndex))
     End Sub
 
     Private Sub butRefresh_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles butRefresh.Click

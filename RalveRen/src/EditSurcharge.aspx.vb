@@ -46,8 +46,7 @@ Public Class EditSurcharge
 
         If Page.IsPostBack = False Then
             'init fields  
-            Dim types() As String = [Enum].GetNames(GetType(EvaluationType))
-            For Each evalType As String In types
+            For Each evalType As String In [Enum].GetNames(GetType(EvaluationType))
                 drpEvalType.Items.Add(New System.Web.UI.WebControls.ListItem(evalType, CStr([Enum].Parse(GetType(EvaluationType), evalType))))
             Next evalType
 

@@ -39,8 +39,7 @@ Public Class ServiceEnd
                 Dim strConn As String = CType(Application("strConn"), String)
                 ' The default day count is read from Settings only on the first load, so a value
                 ' the user types survives postbacks.
-                Dim Value As String = CType(SQLHelper.ExecuteScalar(strConn, "SELECT Notif_Days_Befor FROM Settings"), String)
-                txtDays.Text = Value
+                txtDays.Text = CType(SQLHelper.ExecuteScalar(strConn, "SELECT Notif_Days_Befor FROM Settings"), String)
 
             Catch ex As Exception
                 Server.Transfer("../Main/error.aspx?message=" & Server.UrlEncode(ex.Message))

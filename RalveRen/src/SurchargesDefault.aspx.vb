@@ -28,8 +28,7 @@ Public Class SurchargesDefault
         ServiceID = Request.QueryString("ServiceID")
 
         Dim strSQL As String = "SELECT *,EvalType=(CASE EvaluateType "
-        Dim types() As String = [Enum].GetNames(GetType(EvaluationType))
-        For Each evalType As String In types
+        For Each evalType As String In [Enum].GetNames(GetType(EvaluationType))
             strSQL &= (" WHEN " & [Enum].Parse(GetType(EvaluationType), evalType) & " THEN '" & evalType & "'")
         Next evalType
         strSQL &= " END), SurchType=(CASE SurchargeType WHEN 0 THEN 'Per Minute' WHEN 1 THEN 'Per Connection' END) FROM Surcharges WHERE "

@@ -73,9 +73,7 @@ Public Class ExportResults
         Dim dg As New DataGrid()
         dg.HeaderStyle.Font.Bold = True
         dg.HeaderStyle.BackColor = System.Drawing.Color.Silver
-        Dim ds As DataSet
-        ds = SQLHelper.ExecuteDataset(Application("strConn"), strSQL)
-        dg.DataSource = ds
+        dg.DataSource = SQLHelper.ExecuteDataset(Application("strConn"), strSQL)
         dg.DataBind()
 
         Response.ContentType = "application/vnd.ms-excel"

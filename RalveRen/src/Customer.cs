@@ -183,7 +183,7 @@ namespace RalveRen
             return objCustomer;
         }
 
-        public static void Delete(int ServiceID)
+        public static void Delete(int CustomerID)
         {
             using (SqlConnection connection = new SqlConnection(Utility.GetConnectionString()))
             {
@@ -191,7 +191,7 @@ namespace RalveRen
                 using (SqlCommand command = new SqlCommand("UPDATE Customers SET Deleted=1 WHERE ID = @ID", connection))
                 {
                     command.CommandType = CommandType.Text;
-                    command.Parameters.Add(new SqlParameter("@ID", SqlDbType.Int)).Value = ServiceID;
+                    command.Parameters.Add(new SqlParameter("@ID", SqlDbType.Int)).Value = CustomerID;
                     command.ExecuteNonQuery();
                 }
                 connection.Close();

@@ -36,21 +36,21 @@ namespace RalveRen.Services
         {
             if (DetailsView1.FooterRow != null)
             {
-                DropDownList drpType = DetailsView1.Rows[3].FindControl("drpSurchargeType") as DropDownList;
+                DropDownList drpSurchargeType = DetailsView1.Rows[3].FindControl("drpSurchargeType") as DropDownList;
                 foreach (Enums.SurchargeType type in Enum.GetValues(typeof(Enums.SurchargeType)))
                 {
-                    drpType.Items.Add(new ListItem(type.ToString(), ((int)type).ToString()));
+                    drpSurchargeType.Items.Add(new ListItem(type.ToString(), ((int)type).ToString()));
                 }
-                DropDownList drpType2 = DetailsView1.Rows[3].FindControl("drpEvaluateType") as DropDownList;
+                DropDownList drpEvaluateType = DetailsView1.Rows[3].FindControl("drpEvaluateType") as DropDownList;
                 foreach (Enums.EvaluationType type in Enum.GetValues(typeof(Enums.EvaluationType)))
                 {
-                    drpType2.Items.Add(new ListItem(type.ToString(), ((int)type).ToString()));
+                    drpEvaluateType.Items.Add(new ListItem(type.ToString(), ((int)type).ToString()));
                 }
                 // Mono binds the rows before ItemCreated, when the lists are still empty: select the stored values here.
                 if (DetailsView1.DataItem != null)
                 {
-                    drpType.SelectedValue = DataBinder.Eval(DetailsView1.DataItem, "SurchargeType").ToString();
-                    drpType2.SelectedValue = DataBinder.Eval(DetailsView1.DataItem, "EvaluateType").ToString();
+                    drpSurchargeType.SelectedValue = DataBinder.Eval(DetailsView1.DataItem, "SurchargeType").ToString();
+                    drpEvaluateType.SelectedValue = DataBinder.Eval(DetailsView1.DataItem, "EvaluateType").ToString();
                 }
 
                 int iRowIndex = DetailsView1.Rows.Count - 1;

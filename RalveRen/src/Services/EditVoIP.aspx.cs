@@ -35,7 +35,7 @@ namespace RalveRen.Services
             if (DetailsView1.FooterRow != null)
             {
                 int RowIndex = DetailsView1.Rows.Count - 1;
-                DetailsViewRow row = (DetailsViewRow)DetailsView1.Rows[RowIndex];
+                DetailsViewRow row = DetailsView1.Rows[RowIndex];
                 DataControlFieldCell cell = (DataControlFieldCell)row.Controls[0];
                 foreach (Control ctrl in cell.Controls)
                 {

@@ -185,14 +185,10 @@ namespace RalveRen.Customers
             string password;
             int j;
             
-            int r2 = NextRandom(1, 9);
-            password = r2.ToString();
-            int i;
+            password = NextRandom(1, 9).ToString();
             for (j = 2; j <= Convert.ToInt32(txtPassLength.Text); j++)
             {
-                string oldPassword = password;
-                i = NextRandom(0, 9);
-                password = oldPassword + i.ToString();
+                password += NextRandom(0, 9).ToString();
             }
 
             string LID;
